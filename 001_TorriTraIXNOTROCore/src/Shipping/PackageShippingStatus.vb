@@ -1,0 +1,11 @@
+Namespace Shipping
+    ''' <summary>
+    ''' No member is 0, so an unset value matches none of them.
+    ''' </summary>
+    <System.Serializable(), Xml.Serialization.XmlType(AnonymousType:=False, namespace:="http://www.torritra.com/ixnotro2004/schemas/2004/05/17/Shipping/PackageShippingStatus")> _
+    Public Enum PackageShippingStatus
+        Unshipped = 1
+        PartialShipment = 2
+        Shipped = 3
+    End Enum
+End Namespace
