@@ -343,7 +343,7 @@ Public NotInheritable Class IXNOTRO2004Store
     If o.UserID < 1 Then
       o.UserID = GetCurrentUser.ID
       o.UserName = GetCurrentUser.UserName
-      Orders.OrderServices.SaveOrder(o)
+      OrderServices.SaveOrder(o)
     End If
 
     Dim pl As Pipelines.OrderPipelineResponse = Pipelines.CheckoutPipeline.Run(o)

@@ -19,11 +19,11 @@ Public NotInheritable Class WebAppSettings
     ''' A fixed en-US culture makes stored dates parse the same way whatever the server or
     ''' thread culture is. A new CultureInfo is created on every call.
     ''' </summary>
-    Public Shared ReadOnly Property WebAppSettingsDateCulture() As Globalization.CultureInfo
+    Public Shared ReadOnly Property WebAppSettingsDateCulture() As System.Globalization.CultureInfo
         Get
-            Dim result As Globalization.CultureInfo
+            Dim result As System.Globalization.CultureInfo
 
-            result = Globalization.CultureInfo.CreateSpecificCulture("en-US")
+            result = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
             Return result
         End Get

@@ -969,7 +969,7 @@ Namespace Orders
                 For x = 0 To _Payments.Length - 1
                     ' Only requested gift certificate payments are counted, whatever their amount.
                     If _Payments(x).PaymentType = PaymentRecordType.Requested And _
-                        _Payments(x).PaymentMethod = PaymentMethod.GiftCertificate Then
+                        _Payments(x).PaymentMethod = Interfaces.PaymentMethod.GiftCertificate Then
                         'sum
                         total = total + _Payments(x).Amount
                     End If
@@ -995,7 +995,7 @@ Namespace Orders
                     ' Not binds to the comparison, so this counts authorization-only credit card
                     ' records that are not refunds.
                     If _Payments(x).AuthorizationOnly And Not _Payments(x).PaymentType = PaymentRecordType.Refund _
-                    AndAlso _Payments(x).PaymentMethod = PaymentMethod.CreditCard Then
+                    AndAlso _Payments(x).PaymentMethod = Interfaces.PaymentMethod.CreditCard Then
                         tt = tt + _Payments(x).Amount
                     End If
                 Next
@@ -1194,7 +1194,7 @@ Namespace Orders
 
                     'Does the gift certificate really cover the balance?
                     If Payment.PaymentType = PaymentRecordType.Requested AndAlso _
-                    Payment.PaymentMethod = PaymentMethod.GiftCertificate Then
+                    Payment.PaymentMethod = Interfaces.PaymentMethod.GiftCertificate Then
                         'Yes, get the amount on the gift cert.
                         Certificate = PaymentServices.GiftCertificates.GetCertificate(Payment.GiftCertificateNumber)
                         If Certificate IsNot Nothing Then

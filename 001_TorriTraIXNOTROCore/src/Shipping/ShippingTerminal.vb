@@ -32,10 +32,10 @@ Namespace Shipping
 					' the country is used.
 					If 0 < CDbl(currentOrder.Packages(0).DestinationAddress.StateCode) Then
 						''' We have country and state info.
-						allShipMethods = TorriTra.IXNOTRO.Core.Shipping.ShippingServices.GetAllShippingMethods(currentCountry.Code, CInt(currentOrder.Packages(0).DestinationAddress.StateCode))
+						allShipMethods = TorriTra.IXNOTRO.Core.ShippingServices.GetAllShippingMethods(currentCountry.Code, CInt(currentOrder.Packages(0).DestinationAddress.StateCode))
 					Else
 						''' We only have country info.
-						allShipMethods = TorriTra.IXNOTRO.Core.Shipping.ShippingServices.GetAllShippingMethods(currentCountry.Code)
+						allShipMethods = TorriTra.IXNOTRO.Core.ShippingServices.GetAllShippingMethods(currentCountry.Code)
 					End If
 				End If
 				' The table stays empty when the country lookup fails, so this loop then adds

@@ -13,7 +13,7 @@ Namespace UIControls
     ''' </summary>
     <ToolboxData("<{0}:CategoryList runat=server></{0}:CategoryList>")> _
     Public Class CategoryList
-        Inherits CompositeControl
+        Inherits WebControls.CompositeControl
 #Region " Property Declarations "
 
         Protected WithEvents lblTitle As Label

@@ -8,7 +8,7 @@ Namespace UIControls
 <DefaultProperty("ProductID"), _
 ToolboxData("<{0}:ListProductDisplay runat=server></{0}:ListProductDisplay>")> _
     Public Class ListProductDisplay
-  Inherits CompositeControl
+  Inherits WebControls.CompositeControl
 
 #Region " Child Controls "
 

@@ -216,11 +216,11 @@ Namespace Shipping.UPS
                             elemList = xmlResponse.GetElementsByTagName("RatingServiceSelectionResponse")
                             Dim selection As System.Xml.XmlNode = elemList.Item(0)
                             For i = 0 To selection.ChildNodes.Count - 1
-                                Dim node1 As Xml.XmlNode = selection.ChildNodes.Item(i)
+                                Dim node1 As System.Xml.XmlNode = selection.ChildNodes.Item(i)
                                 Select Case node1.Name
                                     Case "Response"
                                         For i2 = 0 To node1.ChildNodes.Count - 1
-                                            Dim node2 As Xml.XmlNode = node1.ChildNodes(i2)
+                                            Dim node2 As System.Xml.XmlNode = node1.ChildNodes(i2)
                                             Select Case node2.Name
                                                 Case "ResponseStatusCode"
                                                     responseStatus = node2.FirstChild.Value
@@ -229,7 +229,7 @@ Namespace Shipping.UPS
                                                 Case "Error"
                                                     'get all the error messages
                                                     For i3 = 0 To node2.ChildNodes.Count - 1
-                                                        Dim node3 As Xml.XmlNode = node2.ChildNodes(i3)
+                                                        Dim node3 As System.Xml.XmlNode = node2.ChildNodes(i3)
                                                         Select Case node3.Name
                                                             Case "ErrorCode"
                                                                 errorCode = node3.FirstChild.Value
@@ -246,11 +246,11 @@ Namespace Shipping.UPS
                                         Next
                                     Case "RatedShipment"
                                         For i2 = 0 To node1.ChildNodes.Count - 1
-                                            Dim node2 As Xml.XmlNode = node1.ChildNodes(i2)
+                                            Dim node2 As System.Xml.XmlNode = node1.ChildNodes(i2)
                                             Select Case node2.Name
                                                 Case "TotalCharges"
                                                     For i3 = 0 To node2.ChildNodes.Count - 1
-                                                        Dim node3 As Xml.XmlNode = node2.ChildNodes(i3)
+                                                        Dim node3 As System.Xml.XmlNode = node2.ChildNodes(i3)
                                                         Select Case node3.Name
                                                             Case "MonetaryValue"
                                                                 ' If several RatedShipment or TotalCharges blocks
