@@ -15,9 +15,12 @@ Public Class WebRequestScope
 
     ''' <summary>
     ''' Mono's System.Web puts a web configuration system in place when it first starts, and outside
-    ''' a hosted site that one finds no appSettings. The test's own configuration is put back.
+    ''' a hosted site that one finds no appSettings. The test's own configuration is put back, and
+    ''' the test's folder stands for the site's folder.
     ''' </summary>
     Shared Sub New()
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
         Dim configSystem As Reflection.FieldInfo = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         Dim original As Object = configSystem.GetValue(Nothing)
         Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(HttpRuntime).TypeHandle)
