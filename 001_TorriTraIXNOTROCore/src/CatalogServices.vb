@@ -319,8 +319,8 @@ Public NotInheritable Class CatalogServices
                 If dt.Rows.Count > 1 Then
                     ' The two writes swap sort orders: the neighbour takes the target's value,
                     ' and the target takes the neighbour's.
-                    Call UpdateChoiceSortOrder(upperID, currentSortOrder)
-                    Call UpdateChoiceSortOrder(choiceID, upperSortOrder)
+                    success = UpdateChoiceSortOrder(upperID, currentSortOrder)
+                    success = UpdateChoiceSortOrder(choiceID, upperSortOrder) And success
                 End If
             End If
 
@@ -357,8 +357,8 @@ Public NotInheritable Class CatalogServices
                 End If
             Next
             If (foundTarget = True) AndAlso (dt.Rows.Count > 1) Then
-                Call UpdateChoiceSortOrder(choiceID, lowerSortOrder)
-                Call UpdateChoiceSortOrder(lowerChoiceID, thisSortOrder)
+                success = UpdateChoiceSortOrder(choiceID, lowerSortOrder)
+                success = UpdateChoiceSortOrder(lowerChoiceID, thisSortOrder) And success
             End If
             Return success
         End Function
@@ -717,8 +717,8 @@ Public NotInheritable Class CatalogServices
                 If (foundTarget = True) And (currentDisplayOrder > 1) Then
 
                     If dt.Rows.Count > 1 Then
-                        Call UpdatePropertySortOrder(productTypeID, upperPropertyID, currentDisplayOrder)
-                        Call UpdatePropertySortOrder(productTypeID, propertyID, upperDisplayOrder)
+                        success = UpdatePropertySortOrder(productTypeID, upperPropertyID, currentDisplayOrder)
+                        success = UpdatePropertySortOrder(productTypeID, propertyID, upperDisplayOrder) And success
                     End If
                 End If
 
@@ -761,8 +761,8 @@ Public NotInheritable Class CatalogServices
                 Next
                 If (foundTarget = True) Then
                     If dt.Rows.Count > 1 Then
-                        Call UpdatePropertySortOrder(productTypeID, propertyID, lowerDisplayOrder)
-                        Call UpdatePropertySortOrder(productTypeID, lowerPropertyID, currentDisplayOrder)
+                        success = UpdatePropertySortOrder(productTypeID, propertyID, lowerDisplayOrder)
+                        success = UpdatePropertySortOrder(productTypeID, lowerPropertyID, currentDisplayOrder) And success
                     End If
                 End If
             End If
@@ -1885,8 +1885,8 @@ Public NotInheritable Class CatalogServices
                 ' A choice at SortOrder 1 counts as already at the top.
                 If (foundTarget = True) And (currentSortOrder > 1) Then
                     If dt.Rows.Count > 1 Then
-                        Call UpdateProductChoiceSortOrder(productID, upperChoiceID, currentSortOrder)
-                        Call UpdateProductChoiceSortOrder(productID, productChoiceID, upperSortOrder)
+                        success = UpdateProductChoiceSortOrder(productID, upperChoiceID, currentSortOrder)
+                        success = UpdateProductChoiceSortOrder(productID, productChoiceID, upperSortOrder) And success
                     End If
                 End If
             End If
@@ -1926,8 +1926,8 @@ Public NotInheritable Class CatalogServices
                 Next
                 If (foundTarget = True) Then
                     If dt.Rows.Count > 1 Then
-                        Call UpdateProductChoiceSortOrder(productID, productChoiceID, lowerSortOrder)
-                        Call UpdateProductChoiceSortOrder(productID, lowerChoiceID, currentSortOrder)
+                        success = UpdateProductChoiceSortOrder(productID, productChoiceID, lowerSortOrder)
+                        success = UpdateProductChoiceSortOrder(productID, lowerChoiceID, currentSortOrder) And success
                     End If
                 End If
             End If
@@ -2539,8 +2539,8 @@ Public NotInheritable Class CatalogServices
                 ' An item at SortOrder 1 counts as already at the top.
                 If (foundTarget = True) And (currentSortOrder > 1) Then
                     If dt.Rows.Count > 1 Then
-                        Call ProductChoicesItems.UpdateSortOrder(CType(upperID, String), currentSortOrder)
-                        Call ProductChoicesItems.UpdateSortOrder(id, upperSortOrder)
+                        success = ProductChoicesItems.UpdateSortOrder(CType(upperID, String), currentSortOrder)
+                        success = ProductChoicesItems.UpdateSortOrder(id, upperSortOrder) And success
                     End If
                 End If
 
@@ -2576,8 +2576,8 @@ Public NotInheritable Class CatalogServices
                 Next
                 If (foundTarget = True) Then
                     If dt.Rows.Count > 1 Then
-                        Call ProductChoicesItems.UpdateSortOrder(id, lowerSortOrder)
-                        Call ProductChoicesItems.UpdateSortOrder(CType(lowerID, String), currentSortOrder)
+                        success = ProductChoicesItems.UpdateSortOrder(id, lowerSortOrder)
+                        success = ProductChoicesItems.UpdateSortOrder(CType(lowerID, String), currentSortOrder) And success
                     End If
                 End If
             End If
