@@ -962,7 +962,7 @@ Public NotInheritable Class CatalogServices
             If WebAppSettings.DisableProductCaching Then
                 cacheExists = False
                 ' Not temporarily turned off, get the cached object if it exists
-            ElseIf (HttpContext.Current.Cache.Item("ProductCache" & productID) IsNot Nothing) And (ignoreCache = False) Then
+            ElseIf (ignoreCache = False) AndAlso (HttpContext.Current IsNot Nothing) AndAlso (HttpContext.Current.Cache.Item("ProductCache" & productID) IsNot Nothing) Then
                 cacheExists = True
             Else
                 cacheExists = False
@@ -1058,9 +1058,9 @@ Public NotInheritable Class CatalogServices
                 End If
                 ' newProduct was created with New, so it is never Nothing at this point. When
                 ' Product_Load returns no row, a blank Product is still cached and returned.
-                ' Only ignoreCache or the DisableProductCaching setting keeps it out of the
-                ' cache.
-                If (newProduct IsNot Nothing) And (ignoreCache = False) And (WebAppSettings.DisableProductCaching = False) Then
+                ' Only ignoreCache, the DisableProductCaching setting or a call outside a request keeps
+                ' it out of the cache.
+                If (newProduct IsNot Nothing) And (ignoreCache = False) And (WebAppSettings.DisableProductCaching = False) And (HttpContext.Current IsNot Nothing) Then
                     ' NoAbsoluteExpiration together with a TimeSpan of 0,5,0 gives a sliding
                     ' expiry: the entry is dropped after 5 minutes without a read, and each
                     ' read restarts that window. The key "ProductCache" & productID must match
@@ -1138,7 +1138,7 @@ Public NotInheritable Class CatalogServices
             Dim success As Boolean = False
             ' The entry is removed before the write, so the next cached GetProduct loads the
             ' updated row instead of serving the earlier instance.
-            If HttpContext.Current.Cache.Item("ProductCache" & p.ID) IsNot Nothing Then
+            If (HttpContext.Current IsNot Nothing) AndAlso (HttpContext.Current.Cache.Item("ProductCache" & p.ID) IsNot Nothing) Then
                 'messes up copy from cache if not removed and then reinserted
                 HttpContext.Current.Cache.Remove("ProductCache" & p.ID)
             End If
@@ -1192,7 +1192,7 @@ Public NotInheritable Class CatalogServices
             Dim success As Boolean = False
             ' The entry is removed so a deleted product cannot be served from the cache for
             ' the rest of its sliding window.
-            If HttpContext.Current.Cache.Item("ProductCache" & productID) IsNot Nothing Then
+            If (HttpContext.Current IsNot Nothing) AndAlso (HttpContext.Current.Cache.Item("ProductCache" & productID) IsNot Nothing) Then
                 'messes up copy from cache if not removed and then reinserted
                 HttpContext.Current.Cache.Remove("ProductCache" & productID)
             End If
