@@ -177,6 +177,19 @@ Public Class CatalogTests
         CatalogServices.Products.SetPropertyValue(src.ID, prop, "red")
         CatalogServices.Categories.AddProductToCategory(c.ID, src.ID)
         CatalogServices.Products.AddRelatedItemToProduct(src.ID, rel.ID)
+        Dim pc As New ProductChoice
+        pc.PropertyName = Unique("Engrave")
+        pc.TypeCode = ProductChoiceType.MultipleChoiceField
+        Assert.True(CatalogServices.Products.AddProductChoice(src.ID, pc))
+        Dim item As New ProductChoiceItem
+        item.ChoiceID = pc.ID
+        item.DisplayText = "Gold"
+        Assert.True(CatalogServices.ProductChoicesItems.CreateNew(item))
+        Dim img As New ProductImage
+        img.ProductID = src.ID
+        img.FileName = "a.jpg"
+        Assert.True(CatalogServices.ProductImages.CreateNewProductImage(img))
+        Assert.True(CatalogServices.ProductVolumeDiscounts.CreateNew(src.ID, 10, 4D))
 
         Dim newID As String = Unique("P")
         Dim copy As Product = CatalogServices.Products.Clone(src.ID, newID)
@@ -184,6 +197,11 @@ Public Class CatalogTests
         Assert.Equal("red", CatalogServices.Products.GetPropertyValue(newID, prop))
         Assert.Contains(CStr(c.ID), Ids(CatalogServices.Products.GetCategories(newID)))
         Assert.Equal(New String() {rel.ID}, Ids(CatalogServices.Products.GetRelatedItems(newID)))
+        Dim copied As ProductChoice() = CatalogServices.ProductChoices.GetChoicesForProduct(newID)
+        Assert.NotEqual(pc.ID, copied(0).ID)
+        Assert.Equal("Gold", copied(0).Items(0).DisplayText)
+        Assert.Equal("a.jpg", CStr(CatalogServices.Products.GetAdditionalImagesForProduct(newID).Rows(0)("FileName")))
+        Assert.Equal(4D, CDec(CatalogServices.ProductVolumeDiscounts.GetForProduct(newID).Tables(0).Rows(0)("Price")))
         CatalogServices.Categories.DeleteCategory(c.ID)
     End Sub
 
