@@ -88,12 +88,13 @@ Partial Public NotInheritable Class OrderServices
             If (itemToAdd.Qty > 1) Then
                 Dim qty As Integer = itemToAdd.Qty
                 itemToAdd.Qty = 1
+                result = True
                 For i As Integer = 1 To qty
                     Dim newOrderItem As Orders.OrderItem = CType(itemToAdd.Clone(), Orders.OrderItem)
                     newOrderItem.PackageID = 0
                     newOrderItem.OrderID = 0
                     newOrderItem.ShipSeparately = True
-                    AddItemToCartWorker(newOrderItem, orderID)
+                    result = AddItemToCartWorker(newOrderItem, orderID) And result
                 Next
             Else ' Item n order is 1
                 result = AddItemToCartWorker(itemToAdd, orderID)
@@ -944,6 +945,7 @@ Partial Public NotInheritable Class OrderServices
                     End If
                 End If
             End If
+            result = (newCode <> origStatus)
 
         Catch ex As Exception
             EventLog.LogEvent(ex)
@@ -965,7 +967,7 @@ Partial Public NotInheritable Class OrderServices
 
         IPAddress = "0"
         ' Bug Fix #958 - Support SSO Solutions, no IP can mean no fraud check can happen
-        If HttpContext.Current IsNot Nothing Then
+        If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Request.UserHostAddress IsNot Nothing Then
             IPAddress = HttpContext.Current.Request.UserHostAddress
         End If
         UserName = o.UserName

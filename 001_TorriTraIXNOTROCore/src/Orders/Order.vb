@@ -456,6 +456,10 @@ Namespace Orders
                 _ID = newOrderID
                 ' Any items held in memory are replaced by those stored under the new ID.
                 LoadItems(newOrderID)
+                LoadPackages(newOrderID)
+                ReDim _Coupons(-1)
+                ReDim _Notes(-1)
+                ReDim _Payments(-1)
                 Return True
             End If
         End Function
@@ -956,7 +960,7 @@ Namespace Orders
                     End If
                 Next
             End If
-            CleanUnusedPackages()
+            Return CleanUnusedPackages()
 
         End Function
 

@@ -53,7 +53,7 @@ Namespace Pipelines
 
 
 
-                    If opr.Result = OrderServices.GenerateDownloadKeysForOrder(o) Then
+                    If OrderServices.GenerateDownloadKeysForOrder(o) Then
                     Else
                         Dim auditNote As New Core.Orders.OrderNote()
                         auditNote.AuditDate = DateTime.Now
