@@ -47,18 +47,17 @@ Partial Public NotInheritable Class OrderServices
             endDate = New Date
 
             Select Case d
-                ' The start is derived from the end, so it keeps the 23:59:59.999 time of day. 119
-                ' days back plus today spans 120 calendar days.
+                ' The start is local midnight: 119 days back plus today spans 120 calendar days.
                 Case OrderSearchDateRange.Last120Days
                     endDate = New DateTime(Now.Date.Year, Now.Date.Month, Now.Date.Day, 23, 59, 59, 999)
-                    startDate = endDate.AddDays(-119)
+                    startDate = Now.Date.AddDays(-119)
                 Case OrderSearchDateRange.Last31Days
                     endDate = New DateTime(Now.Date.Year, Now.Date.Month, Now.Date.Day, 23, 59, 59, 999)
-                    ' For example, on the 31st of a month the start is the 1st at 23:59:59.999.
-                    startDate = endDate.AddDays(-30)
+                    ' For example, on the 31st of a month the start is the 1st at midnight.
+                    startDate = Now.Date.AddDays(-30)
                 Case OrderSearchDateRange.Last60Days
                     endDate = New DateTime(Now.Date.Year, Now.Date.Month, Now.Date.Day, 23, 59, 59, 999)
-                    startDate = endDate.AddDays(-59)
+                    startDate = Now.Date.AddDays(-59)
                 Case OrderSearchDateRange.LastWeek
                     ' Offsets reach the Monday of the previous week. On Friday, 4 days back is
                     ' this Monday and 7 more gives 11.
