@@ -218,4 +218,27 @@ Public Class OrderTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PackagesForShippingItems()
+        Using New WebRequestScope()
+            StoreSettings()
+            Dim o As Order = OrderServices.GetNewOrder()
+            For Each oi As OrderItem In {NewItem(2D, 1), NewItem(3D, 2), NewItem(1D, 1)}
+                oi.NonShipping = (oi.SitePrice = 1D)
+                OrderServices.AddItemToCart(oi, o.ID)
+            Next
+            o = OrderServices.GetExistingOrder(o.ID)
+            Assert.True(o.GeneratePackages())
+            Assert.Equal(1, o.Packages.Length)
+            Assert.Equal(2, o.GetShippingItems.Count)
+            Assert.Equal(1, o.GetNonShippingItems.Count)
+            Dim split As OrderItem = CType(o.GetShippingItems(0), OrderItem)
+            Assert.True(o.SplitItemFromPackage(split, Buyer("")))
+            o = OrderServices.GetExistingOrder(o.ID)
+            Assert.Equal(2, o.Packages.Length)
+            Assert.True(o.MergePackages())
+            Assert.Equal(2, o.Packages.Length)
+        End Using
+    End Sub
+
 End Class

@@ -855,6 +855,7 @@ Namespace Orders
             ' The order's ID must already be set so the package is tied to the right order. The
             ' returned ID is read back from pkg after this call.
             ShippingServices.Packages.AddPackageToOrder(Me.ID, pkg)
+            LoadPackages(Me.ID)
             tmpPackageID = pkg.ID
             pkg = Nothing
 
