@@ -241,4 +241,57 @@ Public Class OrderTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CleanUpOldCartsAndCardNumbers()
+        Using New WebRequestScope()
+            StoreSettings()
+            Setting("CleanUpCCDays", "0")
+            Dim user As String = "clean" & Guid.NewGuid.ToString("N")
+            Dim keep As Order = OrderServices.GetNewOrder()
+            Dim old As Order = OrderServices.GetNewOrder()
+            For Each o As Order In {keep, old}
+                o.UserName = user
+                o.TimeOfOrder = Now.AddMinutes(-5)
+                OrderServices.SaveOrder(o)
+            Next
+            OrderServices.OrderCleanUp.CleanUpOldCartsForUser(user, keep.ID)
+            Assert.NotNull(OrderServices.GetExistingOrder(keep.ID))
+            Assert.Null(OrderServices.GetExistingOrder(old.ID))
+
+            Dim op As New OrderPayment
+            op.OrderID = keep.ID
+            op.CreditCardNumber = "4111111111111111"
+            OrderServices.OrderPayments.CreateNew(op)
+            OrderServices.UpdateOrderStatus(keep.ID, OrderStatusCode.Completed)
+            OrderServices.UpdateOrderPaymentStatus(keep.ID, OrderPaymentStatus.Charged)
+            OrderServices.OrderCleanUp.CleanUpCreditCardNumbers()
+            Assert.Equal("000000000000000", OrderServices.GetExistingOrder(keep.ID).Payments(0).CreditCardNumber)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddressRoundTripsAndCompares()
+        Using New WebRequestScope()
+            Dim a As Contacts.Address = Buyer("")
+            Dim b As New Contacts.Address
+            Assert.True(b.FromXml(a.ToXml()))
+            Assert.True(ContactServices.Addresses.AreAddressesEqual(a, b))
+            Assert.True(ContactServices.Addresses.Validate(b))
+            b.StateCode = ""
+            b.StateName = "Illinois"
+            Assert.False(ContactServices.Addresses.Validate(b))
+            Assert.Equal("Ann Buyer<br>1 Main St<br>Springfield, Illinois 62701<br>United States<br>", ContactServices.Addresses.ToHtmlString(b))
+            Assert.True(ContactServices.Addresses.Copy(a, b))
+            Assert.True(ContactServices.Addresses.AreAddressesEqual(a, b))
+            Assert.Equal("A Buyer..Sprin, ..62701", ContactServices.Addresses.ToSummaryString(a))
+            Dim book As New Contacts.AddressCollection
+            book.Add(a)
+            book.Add(New Contacts.Address)
+            Dim back As New Contacts.AddressCollection
+            Assert.True(back.FromXml(book.ToXml()))
+            Assert.Equal(2, back.Count)
+            Assert.Equal("Buyer", back(0).LastName)
+        End Using
+    End Sub
+
 End Class
