@@ -58,10 +58,10 @@ Public Class OrderTests
         a.LastName = "Buyer"
         a.StreetLine1 = "1 Main St"
         a.City = "Springfield"
-        a.StateCode = "IL"
-        a.PostalCode = "62701"
-        a.CountryCode = "en-US"
-        a.CountryName = "United States"
+        a.StateName = "Ontario"
+        a.PostalCode = "K1A 0B1"
+        a.CountryCode = "en-CA"
+        a.CountryName = "Canada"
         Return a
     End Function
 
@@ -277,13 +277,12 @@ Public Class OrderTests
             Assert.True(b.FromXml(a.ToXml()))
             Assert.True(ContactServices.Addresses.AreAddressesEqual(a, b))
             Assert.True(ContactServices.Addresses.Validate(b))
-            b.StateCode = ""
-            b.StateName = "Illinois"
+            b.CountryCode = "en-US"
             Assert.False(ContactServices.Addresses.Validate(b))
-            Assert.Equal("Ann Buyer<br>1 Main St<br>Springfield, Illinois 62701<br>United States<br>", ContactServices.Addresses.ToHtmlString(b))
+            Assert.Equal("Ann Buyer<br>1 Main St<br>Springfield, Ontario K1A 0B1<br>Canada<br>", ContactServices.Addresses.ToHtmlString(b))
             Assert.True(ContactServices.Addresses.Copy(a, b))
             Assert.True(ContactServices.Addresses.AreAddressesEqual(a, b))
-            Assert.Equal("A Buyer..Sprin, ..62701", ContactServices.Addresses.ToSummaryString(a))
+            Assert.Equal("A Buyer..Sprin, Ontar K1A 0", ContactServices.Addresses.ToSummaryString(a))
             Dim book As New Contacts.AddressCollection
             book.Add(a)
             book.Add(New Contacts.Address)
