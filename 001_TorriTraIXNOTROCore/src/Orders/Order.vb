@@ -456,6 +456,10 @@ Namespace Orders
                 _ID = newOrderID
                 ' Any items held in memory are replaced by those stored under the new ID.
                 LoadItems(newOrderID)
+                LoadPackages(newOrderID)
+                ReDim _Coupons(-1)
+                ReDim _Notes(-1)
+                ReDim _Payments(-1)
                 Return True
             End If
         End Function
@@ -851,6 +855,7 @@ Namespace Orders
             ' The order's ID must already be set so the package is tied to the right order. The
             ' returned ID is read back from pkg after this call.
             ShippingServices.Packages.AddPackageToOrder(Me.ID, pkg)
+            LoadPackages(Me.ID)
             tmpPackageID = pkg.ID
             pkg = Nothing
 
@@ -956,7 +961,7 @@ Namespace Orders
                     End If
                 Next
             End If
-            CleanUnusedPackages()
+            Return CleanUnusedPackages()
 
         End Function
 
