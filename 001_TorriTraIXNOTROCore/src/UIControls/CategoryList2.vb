@@ -205,8 +205,9 @@ Namespace UIControls
 					If dt.Rows(i).Item("id") = categoryID Then
 						sb.Append("<li><span class=""CurrentCategory"">")
 						sb.Append(CatalogServices.Categories.GenerateCategoryLinkTag(dt.Rows(i).Item("id"), dt.Rows(i).Item("name"), dt.Rows(i).Item("CustomPageOn"), dt.Rows(i).Item("CustomPageURL"), dt.Rows(i).Item("CustomPageNewWindow")))
+						sb.Append("</span>")
 						LoadChildren(trail, categoryID, sb)
-						sb.Append("</span></li>")
+						sb.Append("</li>")
 					Else
 						sb.Append("<li><span class=""OtherCategory"">")
 						sb.Append(CatalogServices.Categories.GenerateCategoryLinkTag(dt.Rows(i).Item("id"), dt.Rows(i).Item("name"), dt.Rows(i).Item("CustomPageOn"), dt.Rows(i).Item("CustomPageURL"), dt.Rows(i).Item("CustomPageNewWindow")))
