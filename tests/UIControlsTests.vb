@@ -1,3 +1,4 @@
+Imports System.Diagnostics
 Imports System.IO
 Imports System.Web
 Imports System.Web.UI
@@ -12,18 +13,22 @@ Imports TorriTra.IXNOTRO.Core.UIControls
 ''' the test makes.
 ''' </summary>
 Public Class UIControlsTests
+    Implements IClassFixture(Of AmazonStandIn)
 
     Private Shared Function Scope(Optional ByVal query As String = "") As WebRequestScope
         Dim s As New WebRequestScope(query)
+        ' Mono's cache reads whether expiry is off from a web configuration, which a test lacks
+        GetType(Caching.Cache).GetField("disableExpiration", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(HttpContext.Current.Cache, New Nullable(Of Boolean)(False))
         Dim app As HttpApplicationState = HttpContext.Current.Application
         app("CurrentStyleSheet") = "styles/plain/style.css"
         app("ShowHomeLinkInCategoryTree") = "0"
         app("NewProductBadgeAllowed") = "1"
         app("NewProductBadgeDays") = "7"
-        app("ImagesSmallWidth") = "120"
-        app("ImagesSmallHeight") = "120"
-        app("ImagesTinyWidth") = "40"
-        app("ImagesTinyHeight") = "40"
+        app("OrderLimitQuantity") = "999"
+        app("Images_SmallWidth") = "120"
+        app("Images_SmallHeight") = "120"
+        app("Images_TinyWidth") = "40"
+        app("Images_TinyHeight") = "40"
         For Each term As String In New String() {"Categories", "Home", "MailingList", "Search"}
             If String.IsNullOrEmpty(SiteTerms.GetTerm(term)) Then app("SiteTerms_" & term) = term
         Next
@@ -48,8 +53,9 @@ Public Class UIControlsTests
         Return c
     End Function
 
-    Private Shared Function NewProduct(ByVal name As String, ByVal listPrice As Decimal, ByVal sitePrice As Decimal) As Product
+    Private Shared Function NewProduct(ByVal name As String, ByVal listPrice As Decimal, ByVal sitePrice As Decimal, Optional ByVal typeID As Integer = 0) As Product
         Dim p As New Product
+        p.ProductTypeID = typeID
         p.ID = "UI" & Guid.NewGuid.ToString("N").Substring(0, 12)
         p.ProductName = name
         p.ListPrice = listPrice
@@ -129,6 +135,166 @@ Public Class UIControlsTests
             Assert.Contains("<div class=""SingleCategoryDisplayImage""></div>", html)
             Assert.Contains("<a href=""http://example.test/away"">Away" & tag & "</a>", html)
         End Using
+    End Sub
+
+    Private Shared Function Price(ByVal amount As Decimal) As String
+        Return String.Format("{0:C}", amount)
+    End Function
+
+    Private Shared Function Link(ByVal p As Product) As String
+        Return "http://127.0.0.1:8080/ProductInfo.aspx?productid=" & p.ID
+    End Function
+
+    <Fact>
+    Public Sub ProductDisplaysShowImageNamePriceAndButton()
+        Dim tag As String = Guid.NewGuid.ToString("N")
+        Using Scope()
+            Dim pt As ProductType = CatalogServices.ProductTypes.CreateNewProductType("Type" & tag)
+            Dim prop As New ProductProperty
+            prop.PropertyName = "Colour" & tag
+            prop.DisplayName = "Colour"
+            prop.DisplayOnSite = True
+            prop.TypeCode = ProductPropertyType.TextField
+            Assert.NotNull(CatalogServices.ProductProperties.CreateNewProductProperty(prop))
+            Assert.True(CatalogServices.ProductTypes.AddProperty(pt.ID, prop.ID))
+            Dim p As Product = NewProduct("Kettle" & tag, 20D, 15D, pt.ID)
+            Assert.True(CatalogServices.Products.SetPropertyValue(p.ID, prop.ID, "Red"))
+            Dim image As String = "http://127.0.0.1:8080/images/products/" & p.ID & ".jpg"
+            Dim twoPrices As String = "<span class=""ListPrice"">" & Price(20D) & "</span><br><span class=""SitePriceDiscounted"">" & Price(15D) & "</span>"
+
+            Dim detail As New DetailProductDisplay
+            detail.ProductID = p.ID
+            Dim html As String = Render(detail)
+            Assert.Contains("<div class=""DetailProductDisplayImage""><a href=""" & Link(p) & """><img src=""" & image & """", html)
+            Assert.Contains("<div class=""DetailProductDisplayName""><a href=""" & Link(p) & """>Kettle" & tag & "</a></div>", html)
+            Assert.Contains("<div class=""DetailProductDisplayPrice""><a href=""" & Link(p) & """>" & twoPrices & "</a></div>", html)
+            Assert.Contains("<span class=""DetailProductDisplayDescription"">Short of Kettle" & tag & "</span><ul><li><span class=""ProductPropertyLabel"">Colour</span>&nbsp;<span class=""ProductProperty"">Red</span></li></ul>", html)
+            Assert.Contains("<div class=""DetailProductDisplayControls""><a href=""productinfo.aspx?QuickAddProductID=" & p.ID & """><img src=""styles/plain/images/buttons/AddToCart.gif""", html)
+
+            Dim one As New SingleProductDisplay
+            one.ProductID = p.ID
+            html = Render(one)
+            Assert.Contains("<div class=""SingleProductDisplayImage""><a href=""" & Link(p) & """><img src=""" & image & """ alt=""" & p.ID & " - Kettle" & tag & """", html)
+            Assert.Contains("<div class=""NewProductBadge""><img src=""styles/plain/images/buttons/NewProduct.gif""", html)
+            Assert.Contains("<div class=""SingleProductDisplayPrice""><a href=""" & Link(p) & """>" & twoPrices & "</a></div>", html)
+
+            ' an old product gets no badge
+            HttpContext.Current.Application("NewProductBadgeDays") = "-1"
+            one = New SingleProductDisplay
+            one.ProductID = p.ID
+            Assert.DoesNotContain("NewProductBadge", Render(one))
+
+            Dim plain As Product = NewProduct("Mug" & tag, 5D, 5D)
+            Dim list As New ListProductDisplay(ListItemType.Item)
+            list.ProductID = plain.ID
+            Assert.Equal("<div class=""Item""><div class=""ListProductDisplay""><div class=""ListProductDisplayName""><a href=""" & Link(plain) & """>Mug" & tag & "</a></div><div class=""ListProductDisplayPrice""><a href=""" & Link(plain) & """>" & Price(5D) & "</a></div></div></div>", Render(list))
+            ' a header row has no item wrapper to close
+            list = New ListProductDisplay(ListItemType.Header)
+            list.ProductID = plain.ID
+            Assert.Equal("<div class=""ListProductDisplay""><div class=""ListProductDisplayName""><a href=""" & Link(plain) & """>Mug" & tag & "</a></div><div class=""ListProductDisplayPrice""><a href=""" & Link(plain) & """>" & Price(5D) & "</a></div></div>", Render(list))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TemplatesBindProductIdsInADataList()
+        Dim tag As String = Guid.NewGuid.ToString("N")
+        Using Scope()
+            Dim ids As New DataTable
+            ids.Columns.Add("id", GetType(String))
+            ids.Rows.Add(NewProduct("Fork" & tag, 3D, 3D).ID)
+            ids.Rows.Add(NewProduct("Spoon" & tag, 4D, 4D).ID)
+            For Each template As ITemplate In New ITemplate() {New GridTemplate, New ListTemplate(ListItemType.Item), New DetailListTemplate}
+                Dim dl As New DataList
+                dl.ClientIDMode = ClientIDMode.AutoID ' no web configuration to inherit it from here
+                dl.ItemTemplate = template
+                dl.DataSource = ids
+                dl.DataBind()
+                Dim html As String = Render(dl)
+                Assert.Contains(">Fork" & tag & "</a>", html)
+                Assert.Contains(">Spoon" & tag & "</a>", html)
+                Assert.Contains(Price(4D), html)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AmazonProductsComeFromTheServiceAndStayCached()
+        Using Scope()
+            Dim ap As TorriTra.AmazonWebServices3.AmazonProduct = AmazonCache.GetAmazonProduct("B000STAND1")
+            Assert.Equal("Stand-in Cookbook, Second Edition", ap.ProductName)
+            Assert.Equal(39.95D, ap.ListPrice)
+            Assert.Equal(26.37D, ap.OurPrice)
+            Assert.Equal("http://127.0.0.1:8092/images/B000STAND1.jpg", ap.ImageURLSmall)
+            Assert.Same(ap, AmazonCache.GetAmazonProduct("B000STAND1"))
+            Assert.Null(AmazonCache.GetAmazonProduct("B000NOSUCH"))
+            Assert.Null(HttpContext.Current.Cache("AmazonProductB000NOSUCH"))
+
+            ' a catalog product of the Amazon type shows the item's name, prices and image
+            CatalogServices.Products.Delete("B000STAND4")
+            Dim p As Product = New Product
+            p.ID = "B000STAND4"
+            p.ProductName = "Catalog name"
+            p.ProductTypeID = ProductTypeIDEnum.AmazonWishList
+            Assert.NotNull(CatalogServices.Products.CreateNewProduct(p))
+            Dim twoPrices As String = "<span class=""ListPrice"">" & Price(129D) & "</span><br><span class=""SitePriceDiscounted"">" & Price(99.5D) & "</span>"
+            Dim one As New SingleProductDisplay
+            one.ProductID = p.ID
+            Dim html As String = Render(one)
+            Assert.Contains("<img src=""http://127.0.0.1:8092/images/B000STAND4.jpg"" alt=""B000STAND4 - Espresso Machine""", html)
+            Assert.Contains(">Espresso Machine</a>", html)
+            Assert.Contains("<div class=""SingleProductDisplayPrice""><a href=""" & Link(p) & """>" & twoPrices & "</a>", html)
+            Assert.DoesNotContain("NewProductBadge", html)
+            Dim list As New ListProductDisplay(ListItemType.Item)
+            list.ProductID = p.ID
+            Assert.Contains("<div class=""ListProductDisplayPrice""><a href=""" & Link(p) & """>" & twoPrices & "</a>", Render(list))
+            Dim detail As New DetailProductDisplay
+            detail.ProductID = p.ID
+            html = Render(detail)
+            Assert.Contains("<img src=""http://127.0.0.1:8092/images/B000STAND4.jpg""", html)
+            Assert.Contains("<div class=""DetailProductDisplayControls""><a href=""" & Link(p) & """><img src=""styles/plain/images/buttons/Details.gif""", html)
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>
+''' Starts the Amazon stand-in (stubs/Amazon) on 127.0.0.1:8092 when nothing answers there, and
+''' stops exactly that process afterwards.
+''' </summary>
+Public Class AmazonStandIn
+    Implements IDisposable
+
+    Private ReadOnly _process As Process
+
+    Private Shared Function Answers() As Boolean
+        Try
+            Using c As New Net.Sockets.TcpClient("127.0.0.1", 8092)
+            End Using
+            Return True
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
+
+    Public Sub New()
+        If Answers() Then Return
+        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not Directory.Exists(Path.Combine(dir.FullName, "stubs", "Amazon"))
+            dir = dir.Parent
+        End While
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(dir.FullName, "stubs", "Amazon", "bin", "Debug", "net48", "AmazonStandIn.exe") & """ 8092")
+        info.UseShellExecute = False
+        _process = Process.Start(info)
+        For i As Integer = 1 To 100
+            If Answers() Then Return
+            Threading.Thread.Sleep(100)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _process Is Nothing Then Return
+        _process.Kill()
+        _process.WaitForExit()
     End Sub
 
 End Class

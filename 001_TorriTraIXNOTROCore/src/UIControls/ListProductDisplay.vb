@@ -143,7 +143,9 @@ ToolboxData("<{0}:ListProductDisplay runat=server></{0}:ListProductDisplay>")> _
 
     output.RenderEndTag()
 
-    output.RenderEndTag()
+    If (_TemplateType = ListItemType.Item) Or (_TemplateType = ListItemType.AlternatingItem) Then
+      output.RenderEndTag()
+    End If
 
   End Sub
 

@@ -114,7 +114,7 @@ Namespace UIControls
                     If Not thisAmazonProduct Is Nothing Then
                         _lnkName.Text = thisAmazonProduct.ProductName
 
-                        If CStr(thisAmazonProduct.ListPrice) > CStr(thisAmazonProduct.OurPrice) Then
+                        If thisAmazonProduct.ListPrice > thisAmazonProduct.OurPrice Then
                             'show both listprice and good price
                             _lnkPrice.Text = "<span class=""ListPrice"">" & String.Format("{0:C}", thisAmazonProduct.ListPrice) & "</span><br><span class=""SitePriceDiscounted"">" & String.Format("{0:C}", thisAmazonProduct.OurPrice) & "</span>"
                         Else
