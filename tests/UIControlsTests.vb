@@ -16,9 +16,11 @@ Public Class UIControlsTests
     Implements IClassFixture(Of AmazonStandIn)
 
     Private Shared Function Scope(Optional ByVal query As String = "") As WebRequestScope
+        ' Mono's System.Web finds the web configuration (cache expiry, client ids, redirects) of the
+        ' application at this virtual path; outside a hosted site none is set.
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         Dim s As New WebRequestScope(query)
-        ' Mono's cache reads whether expiry is off from a web configuration, which a test lacks
-        GetType(Caching.Cache).GetField("disableExpiration", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(HttpContext.Current.Cache, New Nullable(Of Boolean)(False))
         Dim app As HttpApplicationState = HttpContext.Current.Application
         app("CurrentStyleSheet") = "styles/plain/style.css"
         app("ShowHomeLinkInCategoryTree") = "0"
@@ -205,7 +207,6 @@ Public Class UIControlsTests
             ids.Rows.Add(NewProduct("Spoon" & tag, 4D, 4D).ID)
             For Each template As ITemplate In New ITemplate() {New GridTemplate, New ListTemplate(ListItemType.Item), New DetailListTemplate}
                 Dim dl As New DataList
-                dl.ClientIDMode = ClientIDMode.AutoID ' no web configuration to inherit it from here
                 dl.ItemTemplate = template
                 dl.DataSource = ids
                 dl.DataBind()
@@ -252,6 +253,23 @@ Public Class UIControlsTests
             html = Render(detail)
             Assert.Contains("<img src=""http://127.0.0.1:8092/images/B000STAND4.jpg""", html)
             Assert.Contains("<div class=""DetailProductDisplayControls""><a href=""" & Link(p) & """><img src=""styles/plain/images/buttons/Details.gif""", html)
+        End Using
+    End Sub
+
+    Private Shared Sub Click(ByVal form As Control, ByVal button As String)
+        CType(form.FindControl(button), IPostBackEventHandler).RaisePostBackEvent("")
+    End Sub
+
+    <Fact>
+    Public Sub SearchBoxSendsTheKeywordToTheSearchPage()
+        Using Scope()
+            Dim form As New SearchBoxForm
+            form.Keyword = "  red tea&cups "
+            Dim html As String = Render(form)
+            Assert.StartsWith("<div class=""SearchBoxForm""><h4><span>" & SiteTerms.GetTerm("Search") & "</span></h4><div class=""SearchBoxFormContent""><input type=""text"" value=""  red tea&amp;cups """, html)
+            Assert.Contains("<input type=""image"" name=""btnGoSearch"" id=""btnGoSearch"" src=""styles/plain/images/buttons/go.gif"" />", html)
+            Click(form, "btnGoSearch")
+            Assert.Equal("/Search.aspx?Keyword=red+tea%26cups", HttpContext.Current.Response.RedirectLocation)
         End Using
     End Sub
 
