@@ -261,6 +261,46 @@ Public Class UIControlsTests
     End Sub
 
     <Fact>
+    Public Sub MailingListFormAddsAValidAddressAndRefusesOthers()
+        Dim tag As String = Guid.NewGuid.ToString("N")
+        Using Scope()
+            Assert.True(ContactServices.MailingLists.CreateNewList("Private" & tag, 1))
+            Assert.True(ContactServices.MailingLists.CreateNewList("Public" & tag, 0))
+            Dim listID As Integer = CInt(ContactServices.MailingLists.GetLists.Select("Name = 'Private" & tag & "'")(0)("ID"))
+            Dim firstPublic As Integer = CInt(ContactServices.MailingLists.GetPublicLists.Rows(0)("ID"))
+            For Each chosen As Integer In New Integer() {listID, 0}
+                Dim address As String = tag.Substring(0, 10) & chosen & "@example.com"
+                Dim form As New MailingListSignupForm
+                Dim page As New Page With {.EnableEventValidation = False}
+                Dim serverForm As New HtmlControls.HtmlForm
+                page.Controls.Add(serverForm)
+                serverForm.Controls.Add(form)
+                form.ListID = chosen
+                form.EmailAddress = address
+                Click(form, "btnGoEmail")
+                Dim html As String = Render(serverForm)
+                Assert.Contains("<span class=""SuccessMessage"">Thank You!<br></span>", html)
+                Assert.DoesNotContain("ErrorMessage"">Please", html)
+                Assert.True(ContactServices.MailingLists.CheckMemberShip(If(chosen = 0, firstPublic, listID), address))
+            Next
+            For Each bad As String In New String() {"not-an-address" & tag, "  "}
+                Dim form As New MailingListSignupForm
+                Dim page As New Page With {.EnableEventValidation = False}
+                Dim serverForm As New HtmlControls.HtmlForm
+                page.Controls.Add(serverForm)
+                serverForm.Controls.Add(form)
+                form.ListID = listID
+                form.EmailAddress = bad
+                Click(form, "btnGoEmail")
+                Dim html As String = Render(serverForm)
+                Assert.Contains("<span class=""ErrorMessage"">" & If(bad = "  ", "Please enter your email address", "Please enter a valid email address.") & "</span>", html)
+                Assert.DoesNotContain("SuccessMessage", html)
+            Next
+            Assert.Equal(1, ContactServices.MailingLists.GetMembers(listID).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SearchBoxSendsTheKeywordToTheSearchPage()
         Using Scope()
             Dim form As New SearchBoxForm
