@@ -13,13 +13,8 @@ Imports TorriTra.IXNOTRO.Core.UIControls
 ''' the test makes.
 ''' </summary>
 Public Class UIControlsTests
-    Implements IClassFixture(Of AmazonStandIn)
 
     Private Shared Function Scope(Optional ByVal query As String = "") As WebRequestScope
-        ' Mono's System.Web finds the web configuration (cache expiry, client ids, redirects) of the
-        ' application at this virtual path; outside a hosted site none is set.
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         Dim s As New WebRequestScope(query)
         Dim app As HttpApplicationState = HttpContext.Current.Application
         app("CurrentStyleSheet") = "styles/plain/style.css"
@@ -311,48 +306,6 @@ Public Class UIControlsTests
             Click(form, "btnGoSearch")
             Assert.Equal("/Search.aspx?Keyword=red+tea%26cups", HttpContext.Current.Response.RedirectLocation)
         End Using
-    End Sub
-
-End Class
-
-''' <summary>
-''' Starts the Amazon stand-in (stubs/Amazon) on 127.0.0.1:8092 when nothing answers there, and
-''' stops exactly that process afterwards.
-''' </summary>
-Public Class AmazonStandIn
-    Implements IDisposable
-
-    Private ReadOnly _process As Process
-
-    Private Shared Function Answers() As Boolean
-        Try
-            Using c As New Net.Sockets.TcpClient("127.0.0.1", 8092)
-            End Using
-            Return True
-        Catch ex As Net.Sockets.SocketException
-            Return False
-        End Try
-    End Function
-
-    Public Sub New()
-        If Answers() Then Return
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not Directory.Exists(Path.Combine(dir.FullName, "stubs", "Amazon"))
-            dir = dir.Parent
-        End While
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(dir.FullName, "stubs", "Amazon", "bin", "Debug", "net48", "AmazonStandIn.exe") & """ 8092")
-        info.UseShellExecute = False
-        _process = Process.Start(info)
-        For i As Integer = 1 To 100
-            If Answers() Then Return
-            Threading.Thread.Sleep(100)
-        Next
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If _process Is Nothing Then Return
-        _process.Kill()
-        _process.WaitForExit()
     End Sub
 
 End Class
