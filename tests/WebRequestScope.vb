@@ -30,6 +30,11 @@ Public Class WebRequestScope
     Public Sub New(Optional ByVal query As String = "", Optional ByVal physicalPath As String = Nothing)
         Dim request As New HttpRequest("default.aspx", "http://127.0.0.1:8080/default.aspx", query)
         Dim context As New HttpContext(request, New HttpResponse(Output))
+        If physicalPath IsNot Nothing Then
+            ' The application path (Request.PhysicalApplicationPath) is the hosting domain's, read through a worker request.
+            AppDomain.CurrentDomain.SetData(".appPath", physicalPath)
+            context = New HttpContext(New Hosting.SimpleWorkerRequest("/", physicalPath, "default.aspx", query, Output))
+        End If
         Dim session As New HttpSessionStateContainer(Guid.NewGuid.ToString("N"), New SessionStateItemCollection,
             New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
         SessionStateUtility.AddHttpSessionStateToContext(context, session)
