@@ -276,8 +276,8 @@ Public NotInheritable Class DataTransferServices
             x.WriteStartElement("ProductFiles")
             For i As Integer = 0 To dt.Rows.Count - 1
                 x.WriteStartElement("ProductFile")
-                ' FileID is passed to AddNewFileDownload unchanged on import. FileName is read
-                ' but not passed on.
+                ' On import FileName and Title are passed to AddNewFileDownload, which makes a
+                ' new FileID.
                 x.WriteElementString("FileID", dt.Rows(i)("FileID"))
                 x.WriteElementString("ProductID", dt.Rows(i)("ProductID"))
                 x.WriteElementString("AvailableMinutes", dt.Rows(i)("AvailableMinutes"))
@@ -622,7 +622,7 @@ Public NotInheritable Class DataTransferServices
                     Case "Categories"
                         ' Categories go in the first scan because product category links are
                         ' remapped through categoryTranslator in the product scan.
-                        ParseCategories(xr, categoryTranslator)
+                        If xr.IsEmptyElement = False Then ParseCategories(xr, categoryTranslator)
                     Case "ProductProperties"
                         ParseProperties(xr, propertyTranslator)
                     Case "Users"
@@ -1132,9 +1132,9 @@ Public NotInheritable Class DataTransferServices
                     For i As Integer = 0 To productFiles.Count - 1
                         Dim pf As Catalog.ProductFile = CType(productFiles(i), Catalog.ProductFile)
                         pf.ProductID = oProduct.ID
-                        ' FileID is passed as written; the file record itself is not part of
+                        ' The file record gets a new FileID; the file itself is not part of
                         ' this import.
-                        CatalogServices.Files.AddNewFileDownload(pf.ProductID, pf.AvailableMinutes, pf.MaxDownloads, pf.FileID, pf.Title)
+                        CatalogServices.Files.AddNewFileDownload(pf.ProductID, pf.AvailableMinutes, pf.MaxDownloads, pf.FileName, pf.Title)
                         pf = Nothing
                     Next
                     productFiles = Nothing
@@ -1773,8 +1773,9 @@ Public NotInheritable Class DataTransferServices
 
     ''' <summary>
     ''' Rewrites each hyphen-separated item ID through the translator and keeps untranslated
-    ''' ones as they are. Example: "12-40" with 12→305 gives "305-40". Every segment must parse
-    ''' as an Integer or Integer.Parse throws, and the result keeps the same number of segments.
+    ''' ones as they are, then rebuilds the key in ascending order as the store builds it.
+    ''' Example: "12-40" with 12→305 gives "40-305". Every segment must parse as an Integer or
+    ''' Integer.Parse throws, and the result keeps the same number of segments.
     ''' </summary>
     Private Shared Function TranslateInventoryKey(ByVal originalKey As String, ByRef choiceItemTranslator As Hashtable) As String
         Dim results As String = ""
@@ -1786,10 +1787,7 @@ Public NotInheritable Class DataTransferServices
                     arr(i) = CStr(choiceItemTranslator.Item(Integer.Parse(arr(i))))
                 End If
             Next
-            For i As Integer = 0 To arr.Length - 1
-                results += arr(i)
-                If i < arr.Length - 1 Then results += "-"
-            Next
+            results = CatalogServices.ProductChoices.GenerateInventoryKeyForItemIDs(Array.ConvertAll(arr, AddressOf Integer.Parse))
         End If
         Return results
     End Function
@@ -1972,7 +1970,7 @@ Public NotInheritable Class DataTransferServices
                     Case "PostalCode"
                         If x.IsEmptyElement = False Then oAddress.PostalCode = x.ReadString
                     Case "CountryName"
-                        If x.IsEmptyElement = False Then oAddress.CompanyName = x.ReadString
+                        If x.IsEmptyElement = False Then oAddress.CountryName = x.ReadString
                     Case "CountryCode"
                         If x.IsEmptyElement = False Then oAddress.CountryCode = x.ReadString
                     Case "PhoneNumber"
