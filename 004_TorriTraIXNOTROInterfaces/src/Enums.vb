@@ -58,48 +58,49 @@ Public Enum DropShipMode
 End Enum
 
 ''' <summary>
-''' The carriers' services: UPS from 100, FedEx from 200, US Postal Service from 300.
+''' The carriers' services: FedEx from 2100, UPS from 2200, US Postal Service from 2300, the ranges
+''' ShippingTerminal's UPS restrictions test.
 ''' </summary>
 Public Enum ShippingMethodType
-    UPSNextDayAir = 100
-    UPSSecondDayAir = 101
-    UPSGround = 102
-    UPSWorldwideExpress = 103
-    UPSWorldwideExpedited = 104
-    UPSStandard = 105
-    UPS3DaySelect = 106
-    UPSNextDayAirSaver = 107
-    UPSNextDayAirEarlyAM = 108
-    UPSWorldwideExpressPlus = 109
-    UPSSecondDayAirAM = 110
-    UPSExpressSaverUS = 111
-    UPSExpeditedCanada = 112
-    UPSExpressCanada = 113
-    UPSExpressEurope = 114
-    UPSExpressMexico = 115
-    UPSExpressPlus = 116
-    UPSExpressSaverCanada = 117
-    UPSExpressSaverEurope = 118
-    FedExPriorityOvernight = 200
-    FedExStandardOvernight = 201
-    FedExFirstOvernight = 202
-    FedEx2Day = 203
-    FedExExpressSaver = 204
-    FedExGround = 205
-    FedExGroundHomeDelivery = 206
-    FedEx1DayFreight = 207
-    FedEx2DayFreight = 208
-    FedEx3DayFreight = 209
-    FedExInternationalPriority = 210
-    FedExInternationalEconomy = 211
-    FedExInternationalFirst = 212
-    FedExInternationalPriorityFreight = 213
-    FedExInternationalEconomyFreight = 214
-    USPostalServiceExpress = 300
-    USPostalServicePriority = 301
-    USPostalServiceParcel = 302
-    USPostalServiceFirstClass = 303
-    USPostalServiceLibrary = 305
-    USPostalServiceMedia = 306
-    USPostalServiceInternational = 307
+    UPSNextDayAir = 2200
+    UPSSecondDayAir = 2201
+    UPSGround = 2202
+    UPSWorldwideExpress = 2203
+    UPSWorldwideExpedited = 2204
+    UPSStandard = 2205
+    UPS3DaySelect = 2206
+    UPSNextDayAirSaver = 2207
+    UPSNextDayAirEarlyAM = 2208
+    UPSWorldwideExpressPlus = 2209
+    UPSSecondDayAirAM = 2210
+    UPSExpressSaverUS = 2211
+    UPSExpeditedCanada = 2212
+    UPSExpressCanada = 2213
+    UPSExpressEurope = 2214
+    UPSExpressMexico = 2215
+    UPSExpressPlus = 2216
+    UPSExpressSaverCanada = 2217
+    UPSExpressSaverEurope = 2218
+    FedExPriorityOvernight = 2100
+    FedExStandardOvernight = 2101
+    FedExFirstOvernight = 2102
+    FedEx2Day = 2103
+    FedExExpressSaver = 2104
+    FedExGround = 2105
+    FedExGroundHomeDelivery = 2106
+    FedEx1DayFreight = 2107
+    FedEx2DayFreight = 2108
+    FedEx3DayFreight = 2109
+    FedExInternationalPriority = 2110
+    FedExInternationalEconomy = 2111
+    FedExInternationalFirst = 2112
+    FedExInternationalPriorityFreight = 2113
+    FedExInternationalEconomyFreight = 2114
+    USPostalServiceExpress = 2300
+    USPostalServicePriority = 2301
+    USPostalServiceParcel = 2302
+    USPostalServiceFirstClass = 2303
+    USPostalServiceLibrary = 2305
+    USPostalServiceMedia = 2306
+    USPostalServiceInternational = 2307
 End Enum
