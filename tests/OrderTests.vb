@@ -5,12 +5,12 @@ Imports TorriTra.IXNOTRO.Core.Pipelines
 
 Public Class OrderTests
 
-    Private Shared Sub Setting(ByVal name As String, ByVal value As String)
+    Friend Shared Sub Setting(ByVal name As String, ByVal value As String)
         HttpContext.Current.Application(name) = value
     End Sub
 
     ' Settings as the store's table would hold them, read from the request's Application cache.
-    Private Shared Sub StoreSettings()
+    Friend Shared Sub StoreSettings()
         Setting("DisableStrictInventory", "1")
         Setting("SaveCartIDToCookie", "1")
         Setting("CartCookieName", "IXCart")
@@ -34,7 +34,7 @@ Public Class OrderTests
         Setting("OrderUpdateFrom", "store@example.com")
     End Sub
 
-    Private Shared Function NewItem(ByVal price As Decimal, ByVal qty As Integer) As OrderItem
+    Friend Shared Function NewItem(ByVal price As Decimal, ByVal qty As Integer) As OrderItem
         Dim p As New Catalog.Product
         p.ID = "T" & Guid.NewGuid.ToString("N").Substring(0, 12)
         p.ProductName = "Test " & p.ID
@@ -52,7 +52,7 @@ Public Class OrderTests
         Return oi
     End Function
 
-    Private Shared Function Buyer(ByVal email As String) As Contacts.Address
+    Friend Shared Function Buyer(ByVal email As String) As Contacts.Address
         Dim a As New Contacts.Address
         a.FirstName = "Ann"
         a.LastName = "Buyer"
@@ -66,7 +66,7 @@ Public Class OrderTests
     End Function
 
     ' A cart of two lines (10 x 2, 5 x 1) paid by check, checked out and placed.
-    Private Shared Function PlaceOrder(ByVal email As String) As Order
+    Friend Shared Function PlaceOrder(ByVal email As String) As Order
         Dim cart As Order = IXNOTRO2004Store.GetCurrentShoppingCart()
         Assert.True(OrderServices.AddItemToCart(NewItem(10D, 2), cart.ID))
         Assert.True(OrderServices.AddItemToCart(NewItem(5D, 1), cart.ID))
@@ -290,6 +290,165 @@ Public Class OrderTests
             Assert.True(back.FromXml(book.ToXml()))
             Assert.Equal(2, back.Count)
             Assert.Equal("Buyer", back(0).LastName)
+        End Using
+    End Sub
+
+    ' A browser that takes cookies (the request of a test has no user agent).
+    Private Shared Sub AcceptCookies()
+        Dim b As New HttpBrowserCapabilities
+        b.Capabilities = New Hashtable From {{"cookies", "true"}}
+        HttpContext.Current.Request.Browser = b
+    End Sub
+
+    ' Visit 1 makes an anonymous cart; visit 2 finds it by its cookie, logs in with remember-me, attaches it and
+    ' merges the user's older cart into it; visit 3 (no cookie) finds it as the user's last cart.
+    <Fact>
+    Public Sub VisitorCartFollowsSessionCookieAndLogin()
+        Dim name As String = "vis" & Guid.NewGuid.ToString("N") & "@example.com"
+        Dim u As Membership.UserAccount = MembershipServices.CreateUser(name, "pw1")
+        Dim cartID As Integer
+        Using New WebRequestScope()
+            StoreSettings()
+            AcceptCookies()
+            Dim older As Order = OrderServices.GetNewOrder()
+            older.UserID = u.ID
+            older.UserName = name
+            OrderServices.SaveOrder(older)
+            OrderServices.AddItemToCart(NewItem(5D, 1), older.ID)
+            cartID = IXNOTRO2004Store.GetCurrentShoppingCart().ID
+            OrderServices.AddItemToCart(NewItem(10D, 1), cartID)
+            Assert.Equal(cartID, IXNOTRO2004Store.GetCurrentShoppingCart().ID)
+        End Using
+        Using New WebRequestScope()
+            StoreSettings()
+            AcceptCookies()
+            HttpContext.Current.Request.Cookies.Add(New HttpCookie("IXCart", CStr(cartID)))
+            Assert.True(IXNOTRO2004Store.UserHasCart())
+            Assert.Throws(Of Membership.BVMembershipUserException)(Function() IXNOTRO2004Store.LoginUser(name, "pw2", True))
+            Assert.True(IXNOTRO2004Store.LoginUser(name, "pw1", True))
+            Assert.Equal(name, HttpContext.Current.Response.Cookies(WebAppSettings.UserCookieName).Value)
+            Dim cart As Order = IXNOTRO2004Store.GetCurrentShoppingCart()
+            Assert.Equal(cartID, cart.ID)
+            Assert.Equal(u.ID, cart.UserID)
+            Assert.Equal(2, cart.Items.Length)
+            Assert.Equal(1, OrderServices.OrderHistory.PowerSearch(name, 1, 0, Now.AddDays(-1), Now.AddDays(1)).Rows.Count)
+            Dim cu As Membership.UserAccount = IXNOTRO2004Store.GetCurrentUser()
+            cu.FirstName = "Zed"
+            IXNOTRO2004Store.UpdateCurrentUser(cu)
+            Assert.Equal("Zed", MembershipServices.GetUser(name).FirstName)
+        End Using
+        Using New WebRequestScope()
+            StoreSettings()
+            Setting("SaveCartIDToCookie", "0")
+            Assert.True(IXNOTRO2004Store.LoginUser(name, "pw1", False))
+            Assert.Equal(cartID, IXNOTRO2004Store.GetCurrentShoppingCart().ID)
+            IXNOTRO2004Store.ClearCurrentCartID()
+            Assert.Equal(-1, CInt(HttpContext.Current.Session("cartID")))
+        End Using
+    End Sub
+
+    ' Not logged in: to the login page; logged in without the permission: to nopermission; with it: allowed.
+    ' RunCheckout sends a cart without payment to the shipping and payment page and a ready one to confirmation.
+    <Fact>
+    Public Sub PagePermissionsAndRunCheckout()
+        Dim name As String = "perm" & Guid.NewGuid.ToString("N") & "@example.com"
+        MembershipServices.CreateUser(name, "pw1")
+        Dim role As String = "R" & Guid.NewGuid.ToString("N")
+        SecurityServices.Roles.CreateRole(role)
+        SecurityServices.Roles.AddPermissionToRole(Security.RolePermission.AccessOrderArea, role)
+        SecurityServices.Roles.AddUserToRole(name, role)
+        Using New WebRequestScope()
+            StoreSettings()
+            IXNOTRO2004Store.CheckThisPage(Security.RolePermission.AccessOrderArea)
+            Assert.Contains("login.aspx?returnURL=", HttpContext.Current.Response.RedirectLocation)
+        End Using
+        Using New WebRequestScope()
+            StoreSettings()
+            IXNOTRO2004Store.LoginUser(name, "pw1", False)
+            Assert.True(IXNOTRO2004Store.AuthorizeCurrentUser(Security.RolePermission.AccessOrderArea))
+            Assert.False(IXNOTRO2004Store.AuthorizeCurrentUser(Security.RolePermission.AccessOrderArea, Security.RolePermission.LoginToAdmin))
+            IXNOTRO2004Store.CheckThisPage(Security.RolePermission.AccessOrderArea)
+            Assert.Null(HttpContext.Current.Response.RedirectLocation)
+            IXNOTRO2004Store.CheckThisPage(Security.RolePermission.LoginToAdmin)
+            Assert.Contains("nopermission.aspx", HttpContext.Current.Response.RedirectLocation)
+        End Using
+        Using New WebRequestScope()
+            StoreSettings()
+            IXNOTRO2004Store.LoginUser(name, "pw1", False)
+            Dim cart As Order = IXNOTRO2004Store.GetCurrentShoppingCart()
+            OrderServices.AddItemToCart(NewItem(4D, 1), cart.ID)
+            cart = OrderServices.GetExistingOrder(cart.ID)
+            cart.BillingAddress = Buyer("")
+            OrderServices.SaveOrder(cart)
+            IXNOTRO2004Store.RunCheckout()
+            Assert.EndsWith("Checkout_Shipping.aspx", HttpContext.Current.Response.RedirectLocation)
+            Dim op As New OrderPayment
+            op.PaymentMethod = Interfaces.PaymentMethod.Check
+            OrderServices.SetSinglePaymentMethodForOrder(op, cart)
+            IXNOTRO2004Store.RunCheckout()
+            Assert.EndsWith("Checkout_Confirm.aspx", HttpContext.Current.Response.RedirectLocation)
+        End Using
+    End Sub
+
+    ' Two lines of one product (2 and 3) become one line of 5 when the store merges cart items.
+    <Fact>
+    Public Sub IdenticalItemsAreMerged()
+        Using New WebRequestScope()
+            StoreSettings()
+            Setting("MergeCartItems", "1")
+            Dim o As Order = OrderServices.GetNewOrder()
+            Dim oi As OrderItem = NewItem(2D, 2)
+            Dim twin As OrderItem = CType(oi.Clone(), OrderItem)
+            twin.Qty = 3
+            OrderServices.AddItemToCart(oi, o.ID)
+            OrderServices.AddItemToCart(twin, o.ID)
+            o = OrderServices.GetExistingOrder(o.ID)
+            OrderServices.MergeIdenticalItems(o)
+            Assert.Equal(1, o.Items.Length)
+            Assert.Equal(5, OrderServices.GetExistingOrder(o.ID).Items(0).Qty)
+        End Using
+    End Sub
+
+    ' Two placed orders of one user, with a coupon and an affiliate, found by every history search.
+    <Fact>
+    Public Sub HistorySearchesAndTotals()
+        Using New WebRequestScope()
+            StoreSettings()
+            Setting("LastOrderNumber", CStr(CInt((Now - #1/1/2025#).TotalSeconds) * 4))
+            Dim email As String = "rep" & Guid.NewGuid.ToString("N") & "@example.com"
+            Dim u As Membership.UserAccount = MembershipServices.CreateUser(email, "pw1")
+            Dim coupon As String = "C" & Guid.NewGuid.ToString("N").Substring(0, 10)
+            Dim affiliate As Integer = New Random().Next(100000, 999999999)
+            Dim placed As New Collections.Generic.List(Of Order)
+            For i As Integer = 1 To 2
+                Dim o As Order = PlaceOrder(email)
+                o.UserID = u.ID
+                o.AffiliateID = affiliate
+                OrderServices.SaveOrderWithoutCalculation(o)
+                OrderServices.AddCouponToOrder(coupon, o.ID)
+                placed.Add(o)
+            Next
+            Dim ids As String = "ID IN (" & placed(0).ID & "," & placed(1).ID & ")"
+            Assert.Equal(2, OrderServices.OrderHistory.FindOrdersByCoupon(coupon).Rows.Count)
+            Assert.Equal(50.0, OrderServices.OrderHistory.OrderTotalByCoupon(coupon))
+            Dim first As String = Today.AddDays(-1).ToString, last As String = Today.AddDays(1).ToString
+            Assert.Equal(2, OrderServices.OrderHistory.FindOrdersByAffiliate(affiliate, "-1", first, last).Rows.Count)
+            Assert.Equal(1, OrderServices.OrderHistory.FindOrdersByAffiliate(affiliate, "1", first, last).Rows.Count)
+            Assert.Equal(2, OrderServices.OrderHistory.GetOrdersForUser(u.ID).Rows.Count)
+            Assert.Equal(2, OrderServices.OrderHistory.FindOrdersForDay(Today).Select(ids).Length)
+            Dim month As DataTable = OrderServices.OrderHistory.GetMonthlyOrders(CStr(Today.Month), CStr(Today.Year))
+            Assert.Equal(Date.DaysInMonth(Today.Year, Today.Month) + 1, month.Rows.Count)
+            Assert.True(CInt(month.Rows(Today.Day - 1)("OrderCount")) >= 2)
+            Assert.Equal(CInt(month.Compute("SUM(OrderCount)", "Date <> '<b>TOTAL</b>'")), CInt(month.Rows(month.Rows.Count - 1)("OrderCount")))
+            Dim firstNo As Integer = CInt(placed(0).CompletedOrderID), lastNo As Integer = CInt(placed(1).CompletedOrderID)
+            Assert.Equal(2, OrderServices.OrderHistory.FindOrdersAfterID(firstNo - 1).Tables(0).Select(ids).Length)
+            Assert.Equal(2, OrderServices.OrderHistory.FindOrderRange(firstNo, lastNo).Tables(0).Rows.Count)
+            Assert.Equal(2, OrderServices.FindUnpaidOrders().Select(ids).Length)
+            Assert.Equal(2, OrderServices.FindUnshippedOrders().Select(ids).Length)
+            OrderServices.UpdateOrderPaymentStatus(placed(0).ID, OrderPaymentStatus.Charged)
+            OrderServices.UpdateOrderShippingStatus(placed(0).ID, OrderShippingStatus.FullyShipped)
+            Assert.Equal(1, OrderServices.FindUnpaidOrders().Select(ids).Length)
+            Assert.Equal(1, OrderServices.FindUnshippedOrders().Select(ids).Length)
         End Using
     End Sub
 
