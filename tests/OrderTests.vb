@@ -11,6 +11,7 @@ Public Class OrderTests
 
     ' Settings as the store's table would hold them, read from the request's Application cache.
     Friend Shared Sub StoreSettings()
+        WebAppSettings.Load()
         Setting("DisableStrictInventory", "1")
         Setting("SaveCartIDToCookie", "1")
         Setting("CartCookieName", "IXCart")
