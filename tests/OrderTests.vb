@@ -435,6 +435,7 @@ Public Class OrderTests
             Dim first As String = Today.AddDays(-1).ToString, last As String = Today.AddDays(1).ToString
             Assert.Equal(2, OrderServices.OrderHistory.FindOrdersByAffiliate(affiliate, "-1", first, last).Rows.Count)
             Assert.Equal(1, OrderServices.OrderHistory.FindOrdersByAffiliate(affiliate, "1", first, last).Rows.Count)
+            Assert.Equal(50D, OrderServices.OrderHistory.OrderTotalByAffiliate(affiliate, "-1", first, last))
             Assert.Equal(2, OrderServices.OrderHistory.GetOrdersForUser(u.ID).Rows.Count)
             Assert.Equal(2, OrderServices.OrderHistory.FindOrdersForDay(Today).Select(ids).Length)
             Dim month As DataTable = OrderServices.OrderHistory.GetMonthlyOrders(CStr(Today.Month), CStr(Today.Year))
