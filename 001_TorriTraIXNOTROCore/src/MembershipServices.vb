@@ -289,7 +289,7 @@ Public NotInheritable Class MembershipServices
         Dim rToken As New AuthenticationToken
         rToken.UserID = -1
         Dim DF As New TorriTra.IXNOTRO.DataLayer.DataFunctions(WebAppSettings.ConnectionString)
-        Dim Prop As DataTable = DF.SecurityToken_GetValidToken(tokenID, Now())
+        Dim Prop As DataTable = DF.SecurityToken_GetValidToken(tokenID, Date.UtcNow)
         If Prop IsNot Nothing AndAlso Prop.Rows.Count > 0 Then
             With Prop.Rows(0)
                 rToken.ExpirationDateUTC = .Item("Expires")
