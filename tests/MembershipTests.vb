@@ -15,7 +15,7 @@ Public Class MembershipTests
     End Function
 
     ' Runs the code with the machine's local time a few hours ahead of UTC.
-    Private Shared Sub InTimeZoneAheadOfUtc(ByVal code As Action)
+    Friend Shared Sub InTimeZoneAheadOfUtc(ByVal code As Action)
         Dim old As String = Environment.GetEnvironmentVariable("TZ")
         Environment.SetEnvironmentVariable("TZ", "Asia/Kolkata")
         TimeZoneInfo.ClearCachedData()

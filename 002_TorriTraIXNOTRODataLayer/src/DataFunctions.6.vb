@@ -360,15 +360,14 @@ Partial Public Class DataFunctions
         Dim dr As DataRequest = New DataRequest
         dr.Command = "ixnotro_Reports_TopProducts_s"
         dr.CommandType = CommandType.StoredProcedure
-        ' Unlike Reports_TopCustomerReport, this report sends its dates as given, with no UTC
-        ' conversion. The two reports therefore do not share the same time basis.
-        dr.AddParameter("@Startdate", startdate.ToString("s", _Culture.DateTimeFormat))
+        ' As in Reports_TopCustomerReport, both dates are converted to UTC, the time basis of the orders.
+        dr.AddParameter("@Startdate", startdate.ToUniversalTime.ToString("s", _Culture.DateTimeFormat))
         ' This is the same end-of-day widening as the top-customer report. Midnight on day D is
         ' sent as D at 23:59:59, which keeps the whole end day inside the inclusive range that the
         ' summary promises.
         enddate = enddate.AddDays(1)
         enddate = enddate.AddMilliseconds(-1)
-        dr.AddParameter("@EndDate", enddate.ToString("s", _Culture.DateTimeFormat))
+        dr.AddParameter("@EndDate", enddate.ToUniversalTime.ToString("s", _Culture.DateTimeFormat))
         dr.Transactional = False
         Dim ds As DataSet = _Helper.ExecuteDataSet(dr)
         If (ds IsNot Nothing) AndAlso (ds.Tables.Count > 0) Then
