@@ -166,9 +166,9 @@ Public Class ContentTests
 
     <Fact>
     Public Sub VersionOfAFileUnderTheApplicationPath()
-        Using New WebRequestScope()
+        Using New WebRequestScope("", AppDomain.CurrentDomain.BaseDirectory)
             Dim file As String = IO.Path.GetFileName(GetType(DiagnosticServices).Assembly.Location)
-            Dim info As Diagnostics.FileVersionInfo = Diagnostics.FileVersionInfo.GetVersionInfo(GetType(DiagnosticServices).Assembly.Location)
+            Dim info As Diagnostics.FileVersionInfo = Diagnostics.FileVersionInfo.GetVersionInfo(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file))
             Assert.Equal(info.FileName, DiagnosticServices.GetAssemblyVersionInfo(file).FileName)
             Assert.Equal(info.ProductVersion, DiagnosticServices.GetAssemblyVersionNumber(file))
             Assert.Equal(info.ProductName, DiagnosticServices.GetAssemblyProductName(file))

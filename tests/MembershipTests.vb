@@ -75,6 +75,20 @@ Public Class MembershipTests
     End Sub
 
     <Fact>
+    Public Sub AddressInTheUnitedStatesNeedsAState()
+        Dim a As New Contacts.Address
+        a.FirstName = "Ann"
+        a.LastName = "Buyer"
+        a.StreetLine1 = "1 Main St"
+        a.PostalCode = "62701"
+        a.CountryCode = ContentServices.Countries.GetByCode("US").Code
+        a.CountryName = "United States"
+        Assert.False(ContactServices.Addresses.Validate(a))
+        a.StateCode = "IL"
+        Assert.True(ContactServices.Addresses.Validate(a))
+    End Sub
+
+    <Fact>
     Public Sub ListsSearchesAndLetterCounts()
         Dim key As String = Unique("Q")
         Dim a As UserAccount = MembershipServices.CreateUser(key & "a", "pw", key & "a@example.com", "Fa" & key, "La" & key)

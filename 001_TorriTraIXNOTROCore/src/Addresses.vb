@@ -51,9 +51,9 @@ Partial Public NotInheritable Class ContactServices
             If a.StreetLine1.Trim.Length < 1 Then result = False
             If a.CountryCode.Trim.Length < 1 Then result = False
             If a.CountryName.Trim.Length < 1 Then result = False
-            ' The state check applies only when CountryCode is exactly "en-US". That comparison is
-            ' not trimmed.
-            If (a.CountryCode = "en-US") AndAlso (a.StateCode.Trim.Length < 1) Then result = False
+            ' The state check applies only when CountryCode is exactly "US" (the countries' code) or
+            ' "en-US". That comparison is not trimmed.
+            If (a.CountryCode = "US" Or a.CountryCode = "en-US") AndAlso (a.StateCode.Trim.Length < 1) Then result = False
             If a.PostalCode.Trim.Length < 1 Then result = False
             Return result
         End Function
