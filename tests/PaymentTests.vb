@@ -1,0 +1,191 @@
+Imports System.IO
+Imports System.Web
+Imports TorriTra.IXNOTRO.Core
+Imports TorriTra.IXNOTRO.Core.Orders
+Imports TorriTra.IXNOTRO.Core.Pipelines
+Imports TorriTra.IXNOTRO.StandIns
+
+Public Class PaymentTests
+
+    Private Const Visa As String = "4111111111111111"
+
+    ' A site folder holding the stand-in processor where the store looks for it.
+    Private Shared ReadOnly Site As String = MakeSite()
+
+    Private Shared Function MakeSite() As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "ixsite" & Guid.NewGuid.ToString("N"))
+        Dim plugins As String = Path.Combine(dir, "plugins", "payment", "CCProcessors")
+        Directory.CreateDirectory(plugins)
+        File.Copy(GetType(CCProcessor).Assembly.Location, Path.Combine(plugins, "CCProcessorStandIn.dll"))
+        Return dir
+    End Function
+
+    Private Shared Sub Settings(ByVal chargeAtCheckout As Boolean)
+        Dim app As HttpApplicationState = HttpContext.Current.Application
+        app("CCProcessorID") = CCProcessor.ID
+        app("ChargeAtCheckout") = If(chargeAtCheckout, "1", "0")
+        app("AllowFreeOrders") = "0"
+        app("MailServer") = "127.0.0.1"
+        app("AdminOrderReceiptFrom") = "store@example.com"
+        app("SiteName") = "Test Store"
+        For Each zero As String In "HandlingFee HandlingFeeType GiftWrapCharge OrderMinimumQuantity OrderMinimumAmount OrderLimitQuantity OrderLimitAmount".Split(" "c)
+            app(zero) = "0"
+        Next
+    End Sub
+
+    ' A stored order for 20.00 (one non-shipping line) paid by the given payment.
+    Friend Shared Function NewOrder(ByVal op As OrderPayment, Optional ByVal productID As String = Nothing) As Order
+        Dim o As Order = OrderServices.GetNewOrder()
+        Dim oi As New OrderItem
+        oi.ProductID = If(productID, "P" & Guid.NewGuid.ToString("N").Substring(0, 12))
+        oi.DisplayName = "Test item"
+        oi.Qty = 2
+        oi.SitePrice = 10D
+        oi.AdjustedSitePrice = 10D
+        oi.NonShipping = True
+        oi.InventoryKey = "0"
+        oi.OrderID = o.ID
+        Assert.True(OrderServices.OrderItems.CreateNew(oi))
+        o = OrderServices.GetExistingOrder(o.ID)
+        o.UserName = "pay" & Guid.NewGuid.ToString("N") & "@example.com"
+        o.BillingAddress.FirstName = "Ann"
+        o.BillingAddress.LastName = "Payer"
+        o.BillingAddress.StreetLine1 = "1 Main St"
+        o.BillingAddress.City = "Springfield"
+        o.BillingAddress.StateName = "Illinois"
+        o.BillingAddress.PostalCode = "62701"
+        Assert.True(OrderServices.SaveOrder(o))
+        Assert.Equal(20D, o.GrandTotal)
+        If op IsNot Nothing Then Assert.True(OrderServices.SetSinglePaymentMethodForOrder(op, o))
+        Return OrderServices.GetExistingOrder(o.ID)
+    End Function
+
+    Private Shared Function CardPayment(ByVal number As String, ByVal expYear As Integer) As OrderPayment
+        Dim op As New OrderPayment
+        op.PaymentMethod = Interfaces.PaymentMethod.CreditCard
+        op.CreditCardNumber = number
+        op.CreditCardExpMonth = 12
+        op.CreditCardExpYear = expYear
+        op.CreditCardHolder = "Ann Payer"
+        op.CreditCardType = Interfaces.CreditCardType.Visa
+        Return op
+    End Function
+
+    <Fact>
+    Public Sub TerminalPassesEachCallToThePlugInFromTheSiteFolder()
+        Using New WebRequestScope("", Site)
+            Settings(True)
+            Dim t As New Payment.CreditCardTerminal
+            Dim o As Order = NewOrder(Nothing)
+            t.PopulateAddressesFromOrder(o)
+            Assert.Equal("Payer", t.LastName)
+            Assert.Equal("Illinois", t.Region)
+            Assert.Equal(o.UserName, t.EmailAddress)
+            t.CreditCardNumber = Visa
+            t.CreditCardExpirationYear = Date.Today.Year + 1
+            t.Amount = 12.5D
+            t.MerchantOrderNumber = "77"
+            Assert.False(t.Charge())
+            Assert.Equal("2", t.ResponseCode)
+            Assert.NotEqual("", t.ResponseMessage)
+            CCProcessor.Approve = True
+            Try
+                t.CreditCardNumber = Visa
+                t.CreditCardExpirationYear = Date.Today.Year + 1
+                t.Amount = 12.5D
+                Assert.True(t.Authorize())
+                Assert.Equal("A77-1111-1250", t.ResponseTransactionID)
+                Assert.Equal("", t.CreditCardNumber)
+                t.OriginalTransactionID = "A77-1111-1250"
+                Assert.True(t.PostAuthorize())
+                Assert.Equal("PA77-1111-1250", t.ResponseTransactionID)
+                t.OriginalTransactionID = "X1"
+                Assert.True(t.Void())
+                Assert.Equal("VX1", t.ResponseTransactionID)
+                t.OriginalTransactionID = "X2"
+                Assert.True(t.Refund())
+                Assert.Equal("RX2", t.ResponseTransactionID)
+                t.CreditCardNumber = "4111111111111112"
+                t.CreditCardExpirationYear = Date.Today.Year + 1
+                Assert.False(t.Charge())
+                t.CreditCardNumber = Visa
+                t.CreditCardExpirationYear = Date.Today.Year - 1
+                Assert.False(t.Charge())
+                Assert.Equal("2", t.ResponseCode)
+            Finally
+                CCProcessor.Approve = False
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InitialPaymentChargesACardAtCheckout()
+        Using New WebRequestScope("", Site)
+            Settings(True)
+            Dim o As Order = NewOrder(CardPayment(Visa, Date.Today.Year + 1))
+            CCProcessor.Approve = True
+            Try
+                Assert.True(ReceiveInitialOrderPaymentPipeline.Run(o).Result)
+            Finally
+                CCProcessor.Approve = False
+            End Try
+            o = OrderServices.GetExistingOrder(o.ID)
+            Assert.Equal(OrderPaymentStatus.Charged, o.PaymentStatus)
+            Dim settle As OrderPayment = Array.Find(o.Payments, Function(p) p.PaymentType = Interfaces.PaymentRecordType.Settle)
+            Assert.Equal(20D, settle.Amount)
+            Assert.Equal("C" & o.ID & "-1111-2000", settle.TransactionReferenceNumber)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InitialPaymentAuthorizesACardOnly()
+        Using New WebRequestScope("", Site)
+            Settings(False)
+            Dim o As Order = NewOrder(CardPayment(Visa, Date.Today.Year + 1))
+            CCProcessor.Approve = True
+            Try
+                Assert.True(ReceiveInitialOrderPaymentPipeline.Run(o).Result)
+            Finally
+                CCProcessor.Approve = False
+            End Try
+            o = OrderServices.GetExistingOrder(o.ID)
+            Assert.Equal(OrderPaymentStatus.Authorized, o.PaymentStatus)
+            Assert.Equal(1, o.Payments.Length)
+            Assert.Equal(Interfaces.PaymentRecordType.Authorize, o.Payments(0).PaymentType)
+            Assert.Equal("A" & o.ID & "-1111-2000", o.Payments(0).TransactionReferenceNumber)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InitialPaymentWithADeclinedCardMakesAProblemOrder()
+        Using New WebRequestScope("", Site)
+            Settings(True)
+            Dim o As Order = NewOrder(CardPayment("4111111111111112", Date.Today.Year + 1))
+            CCProcessor.Approve = True
+            Dim r As OrderPipelineResponse
+            Try
+                r = ReceiveInitialOrderPaymentPipeline.Run(o)
+            Finally
+                CCProcessor.Approve = False
+            End Try
+            Assert.False(r.Result)
+            o = OrderServices.GetExistingOrder(o.ID)
+            Assert.Equal(OrderStatusCode.ProblemOrder, o.StatusCode)
+            Assert.Equal(OrderPaymentStatus.PaymentError, o.PaymentStatus)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InitialPaymentAuthorizesAnOfflineMethod()
+        Using New WebRequestScope("", Site)
+            Settings(True)
+            Dim op As New OrderPayment
+            op.PaymentMethod = Interfaces.PaymentMethod.Check
+            op.CheckNumber = "1001"
+            Dim o As Order = NewOrder(op)
+            Assert.True(ReceiveInitialOrderPaymentPipeline.Run(o).Result)
+            Assert.Equal(OrderPaymentStatus.Authorized, OrderServices.GetExistingOrder(o.ID).PaymentStatus)
+        End Using
+    End Sub
+
+End Class
