@@ -188,4 +188,63 @@ Public Class PaymentTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub InitialPaymentDebitsGiftCertificatesOnTheOrder()
+        Using New WebRequestScope("", Site)
+            Settings(True)
+            Dim op As New OrderPayment
+            op.PaymentMethod = Interfaces.PaymentMethod.Check
+            Dim o As Order = NewOrder(op)
+            Dim gc As Payment.GiftCertificate = PaymentServices.GiftCertificates.CreateNew(15D, 0)
+            Dim small As Payment.GiftCertificate = PaymentServices.GiftCertificates.CreateNew(1D, 0)
+            For Each c As Payment.GiftCertificate In New Payment.GiftCertificate() {gc, small}
+                Dim gp As New OrderPayment
+                gp.OrderID = o.ID
+                gp.PaymentMethod = Interfaces.PaymentMethod.GiftCertificate
+                gp.PaymentType = Interfaces.PaymentRecordType.Authorize
+                gp.GiftCertificateNumber = c.CertificateID
+                gp.Amount = 5D
+                Assert.True(OrderServices.OrderPayments.CreateNew(gp))
+            Next
+            o = OrderServices.GetExistingOrder(o.ID)
+            Assert.True(ReceiveInitialOrderPaymentPipeline.Run(o).Result)
+            Assert.Equal(5D, PaymentServices.GiftCertificates.GetCertificate(gc.CertificateID).AmountUsed)
+            Assert.Equal(0D, PaymentServices.GiftCertificates.GetCertificate(small.CertificateID).AmountUsed)
+            o = OrderServices.GetExistingOrder(o.ID)
+            Assert.Single(o.Payments, Function(p) p.PaymentType = Interfaces.PaymentRecordType.Settle AndAlso p.Amount = 5D)
+            Assert.Contains(o.Notes, Function(n) n.Note.Contains(small.CertificateID))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PaidOrderIssuesItsPurchasedGiftCertificates()
+        Using New WebRequestScope("", Site)
+            Settings(True)
+            Dim o As Order = NewOrder(Nothing, "GIFTCERTIFICATE")
+            o.PaymentStatus = OrderPaymentStatus.Charged
+            Assert.True(PostOrderPaidPipeline.Run(o).Result)
+            Dim issued As DataTable = PaymentServices.GiftCertificates.SelectByOrderID(o.ID)
+            Assert.Equal(2, issued.Rows.Count)
+            Assert.Equal(10D, CDec(issued.Rows(0)("Amount")))
+            Assert.Equal("GIFTCERTIFICATEISSUED", OrderServices.GetExistingOrder(o.ID).Items(0).ProductID)
+            PostOrderPaidPipeline.Run(o)
+            Assert.Equal(2, PaymentServices.GiftCertificates.SelectByOrderID(o.ID).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GiftCertificatesAreKeptUsedAndDeleted()
+        Dim gc As Payment.GiftCertificate = PaymentServices.GiftCertificates.CreateNew(25D, 0)
+        gc.Amount = 30D
+        Assert.True(PaymentServices.GiftCertificates.UpdateCertificate(gc))
+        Assert.True(PaymentServices.GiftCertificates.UpdateAmountUsed(gc.CertificateID, 20D))
+        Assert.False(PaymentServices.GiftCertificates.UpdateAmountUsed(gc.CertificateID, 10.01D))
+        Dim loaded As Payment.GiftCertificate = PaymentServices.GiftCertificates.GetCertificate(gc.CertificateID)
+        Assert.Equal(30D, loaded.Amount)
+        Assert.Equal(20D, loaded.AmountUsed)
+        Assert.True(PaymentServices.GiftCertificates.DeleteCertificate(gc.CertificateID))
+        Assert.Equal("", PaymentServices.GiftCertificates.GetCertificate(gc.CertificateID).CertificateID)
+        Assert.False(PaymentServices.GiftCertificates.UpdateCertificate(gc))
+    End Sub
+
 End Class

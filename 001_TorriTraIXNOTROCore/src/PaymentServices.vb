@@ -9,7 +9,7 @@ Public NotInheritable Class PaymentServices
 
         ''' <summary>
         ''' Stores a new certificate keyed by a fresh GUID, with nothing used yet. If the save
-        ''' fails, an empty certificate is returned, never Nothing.
+        ''' fails, Nothing is returned.
         ''' </summary>
         Overloads Shared Function CreateNew(ByVal amount As Decimal, ByVal orderNumber As Integer) As Payment.GiftCertificate
             Dim result As New Payment.GiftCertificate
@@ -27,7 +27,7 @@ Public NotInheritable Class PaymentServices
             If success = True Then
                 Return result
             Else
-                Return New Payment.GiftCertificate
+                Return Nothing
             End If
         End Function
 
