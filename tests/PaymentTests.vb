@@ -20,7 +20,7 @@ Public Class PaymentTests
         Return dir
     End Function
 
-    Private Shared Sub Settings(ByVal chargeAtCheckout As Boolean)
+    Friend Shared Sub Settings(ByVal chargeAtCheckout As Boolean)
         Dim app As HttpApplicationState = HttpContext.Current.Application
         app("CCProcessorID") = CCProcessor.ID
         app("ChargeAtCheckout") = If(chargeAtCheckout, "1", "0")
@@ -42,6 +42,7 @@ Public Class PaymentTests
         oi.Qty = 2
         oi.SitePrice = 10D
         oi.AdjustedSitePrice = 10D
+        oi.OriginalBasePrice = 10D
         oi.NonShipping = True
         oi.InventoryKey = "0"
         oi.OrderID = o.ID

@@ -299,6 +299,18 @@ Namespace Discounting
                         appliesIt = True
 
                     Case Discounting.SaleType.Categories
+                        Dim categories As DataTable = CatalogServices.Products.GetCategories(p.ID)
+                        If Not _Categories Is Nothing AndAlso Not categories Is Nothing Then
+                            Dim i, j As Integer
+
+                            For i = 0 To _Categories.Length - 1
+                                For j = 0 To categories.Rows.Count - 1
+                                    If _Categories(i).ID = CStr(categories.Rows(j).Item("ID")) Then
+                                        appliesIt = True
+                                    End If
+                                Next
+                            Next
+                        End If
 
                     Case Discounting.SaleType.Products
                         If Not _Products Is Nothing Then
