@@ -248,4 +248,31 @@ Public Class PaymentTests
         Assert.False(PaymentServices.GiftCertificates.UpdateCertificate(gc))
     End Sub
 
+    <Fact>
+    Public Sub PaymentMethodsAndCardTypesAreKept()
+        Dim m As New Payment.PaymentMethod
+        m.Name = "Method " & Guid.NewGuid.ToString("N")
+        m.ProcessorID = CCProcessor.ID
+        Assert.True(m.Save() > 0)
+        m.Name &= " renamed"
+        Assert.True(m.Update())
+        Dim loaded As New Payment.PaymentMethod(m.ID)
+        Assert.Equal(m.Name, loaded.Name)
+        Assert.Equal(CCProcessor.ID, loaded.ProcessorID)
+        Assert.Single(m.GetAllToDataTable().Select("Name = '" & m.Name & "'"))
+        Assert.True(m.DeleteMethod(m.ID))
+        Assert.False(New Payment.PaymentMethod().Load(m.ID))
+        Assert.Throws(Of ArgumentException)(Function() New Payment.PaymentMethod(m.ID))
+
+        Dim cards As New Payment.PaymentCards
+        Assert.Equal(6, cards.ToDataTable().Rows.Count)
+        Try
+            Assert.True(cards.UpdateMethod("2", "0"))
+            Assert.Empty(cards.ActiveToDataTable().Select("ID = 2"))
+        Finally
+            Assert.True(cards.UpdateMethod("2", "1"))
+        End Try
+        Assert.Single(cards.ActiveToDataTable().Select("ID = 2"))
+    End Sub
+
 End Class
