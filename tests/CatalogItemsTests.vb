@@ -189,7 +189,7 @@ Public Class CatalogItemsTests
         Assert.True(CatalogServices.Products.Delete(p.ID))
     End Sub
 
-    Private Shared Function MailFolder() As IO.DirectoryInfo
+    Friend Shared Function MailFolder() As IO.DirectoryInfo
         Dim d As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         While d IsNot Nothing AndAlso Not IO.Directory.Exists(IO.Path.Combine(d.FullName, "stubs/run/mail/new"))
             d = d.Parent

@@ -139,6 +139,27 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
+    Public Sub ReceivedOrderIsChargedToItsCard()
+        Using New WebRequestScope("", Site)
+            Settings(True)
+            For Each setting As String() In New String()() {New String() {"LastOrderNumber", "1000"}, New String() {"OrderNumberStepLow", "1"}, New String() {"OrderNumberStepHigh", "1"}, New String() {"OrderReceiptFrom", "store@example.com"}}
+                HttpContext.Current.Application(setting(0)) = setting(1)
+            Next
+            Dim o As Order = NewOrder(CardPayment(Visa, Date.Today.Year + 1))
+            CCProcessor.Approve = True
+            Try
+                Assert.True(ReceiveOrderPipeline.Run(o).Result)
+            Finally
+                CCProcessor.Approve = False
+            End Try
+            o = OrderServices.GetExistingOrder(o.ID)
+            Assert.NotEqual("", o.CompletedOrderID)
+            Assert.Equal(OrderPaymentStatus.Charged, o.PaymentStatus)
+            Assert.NotEqual(OrderStatusCode.ProblemOrder, o.StatusCode)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InitialPaymentAuthorizesACardOnly()
         Using New WebRequestScope("", Site)
             Settings(False)
@@ -228,6 +249,9 @@ Public Class PaymentTests
             Assert.Equal(2, issued.Rows.Count)
             Assert.Equal(10D, CDec(issued.Rows(0)("Amount")))
             Assert.Equal("GIFTCERTIFICATEISSUED", OrderServices.GetExistingOrder(o.ID).Items(0).ProductID)
+            For Each row As DataRow In issued.Rows
+                Assert.Single(CatalogItemsTests.MailFolder().GetFiles(), Function(f) File.ReadAllText(f.FullName).Contains(CStr(row("CertificateID"))))
+            Next
             PostOrderPaidPipeline.Run(o)
             Assert.Equal(2, PaymentServices.GiftCertificates.SelectByOrderID(o.ID).Rows.Count)
         End Using
