@@ -14,37 +14,54 @@ Public Class TaxTests
         Return t
     End Function
 
-    ' Packages (taxed at their destination) need the package procedures of the shipping file; this
-    ' covers the items without shipping, taxed at the billing address.
     <Fact>
-    Public Sub OrderTaxIsChargedAtTheBillingAddressUnlessTheUserIsExempt()
+    Public Sub OrderTaxIsChargedAtTheDestinationAndTheBillingAddress()
         Dim billingZip As String = Guid.NewGuid.ToString("N").Substring(0, 10)
+        Dim destZip As String = Guid.NewGuid.ToString("N").Substring(0, 10)
         Dim atBilling As Tax = NewTax(billingZip, 5)
-        Dim elsewhere As Tax = NewTax(billingZip & "X", 10)
+        Dim atDestination As Tax = NewTax(destZip, 10)
         Try
             Using New WebRequestScope()
                 PaymentTests.Settings(True)
-                HttpContext.Current.Application("ChargeTaxOnNonShippingItems") = "1"
-                HttpContext.Current.Application("ChargeTaxOnGiftWrap") = "1"
+                For Each name As String In New String() {"ChargeTaxOnNonShippingItems", "ChargeTaxOnGiftWrap", "ChargeTaxOnShipping"}
+                    HttpContext.Current.Application(name) = "1"
+                Next
                 HttpContext.Current.Application("GiftWrapCharge") = "2"
                 Dim o As Order = PaymentTests.NewOrder(Nothing)
+                Dim pkg As New Shipping.Package
+                pkg.DestinationAddress.CountryCode = "US"
+                pkg.DestinationAddress.PostalCode = destZip
+                pkg.ShippingCost = 10D
+                Assert.True(ShippingServices.Packages.AddPackageToOrder(o.ID, pkg))
+                Dim shipped As New OrderItem
+                shipped.OrderID = o.ID
+                shipped.ProductID = "S" & Guid.NewGuid.ToString("N").Substring(0, 12)
+                shipped.DisplayName = "Shipped item"
+                shipped.Qty = 1
+                shipped.LineTotal = 30D
+                shipped.InventoryKey = "0"
+                shipped.GiftWrap = True
+                shipped.PackageID = pkg.ID
+                Assert.True(OrderServices.OrderItems.CreateNew(shipped))
+                o = OrderServices.GetExistingOrder(o.ID)
                 o.BillingAddress.CountryCode = "US"
                 o.BillingAddress.PostalCode = billingZip
-                o.Items(0).GiftWrap = True
+
                 Assert.True(TaxServices.CalculateTaxForOrder(o, Nothing))
-                ' 5% of the 20.00 line and of 2 x 2.00 gift wrap.
-                Assert.Equal(1.2D, o.TaxTotal)
-                Assert.Equal(1D, o.Items(0).LineTaxTotal)
+                ' 5% of the 20.00 line at the billing address; 10% of 30.00, of 2.00 gift wrap and of 10.00
+                ' shipping at the package's destination.
+                Assert.Equal(1D + 3D + 0.2D + 1D, o.TaxTotal)
+                Assert.Equal(1D, Array.Find(o.Items, Function(i) i.NonShipping).LineTaxTotal)
 
                 Dim exempt As New Membership.UserAccount
                 exempt.TaxExempt = True
                 Assert.True(TaxServices.CalculateTaxForOrder(o, exempt))
                 Assert.Equal(0D, o.TaxTotal)
-                Assert.Equal(0D, o.Items(0).LineTaxTotal)
+                Assert.All(o.Items, Sub(i) Assert.Equal(0D, i.LineTaxTotal))
             End Using
         Finally
             TaxServices.DeleteTax(atBilling.ID)
-            TaxServices.DeleteTax(elsewhere.ID)
+            TaxServices.DeleteTax(atDestination.ID)
         End Try
     End Sub
 
