@@ -5,6 +5,15 @@ Imports TorriTra.IXNOTRO.Core.Orders
 Imports TorriTra.IXNOTRO.Core.Pipelines
 Imports TorriTra.IXNOTRO.StandIns
 
+' A plug-in of another kind in the processors' folder, which the loader passes over.
+Public Class ForeignPlugIn
+    Implements Interfaces.ITorriTraPlugin
+    Public Property ComponentID As String = CCProcessor.ID Implements Interfaces.ITorriTraPlugin.ComponentID
+    Public Property AssemblyFileName As String Implements Interfaces.ITorriTraPlugin.AssemblyFileName
+    Public Sub Configure(ByVal host As Object, ByVal settings As Interfaces.IConfigurationProvider) Implements Interfaces.ITorriTraPlugin.Configure
+    End Sub
+End Class
+
 Public Class PaymentTests
 
     Private Const Visa As String = "4111111111111111"
@@ -17,6 +26,7 @@ Public Class PaymentTests
         Dim plugins As String = Path.Combine(dir, "plugins", "payment", "CCProcessors")
         Directory.CreateDirectory(plugins)
         File.Copy(GetType(CCProcessor).Assembly.Location, Path.Combine(plugins, "CCProcessorStandIn.dll"))
+        File.Copy(GetType(ForeignPlugIn).Assembly.Location, Path.Combine(plugins, "Foreign.dll"))
         Return dir
     End Function
 
@@ -59,6 +69,15 @@ Public Class PaymentTests
         Assert.Equal(20D, o.GrandTotal)
         If op IsNot Nothing Then Assert.True(OrderServices.SetSinglePaymentMethodForOrder(op, o))
         Return OrderServices.GetExistingOrder(o.ID)
+    End Function
+
+    Private Shared Function Approved(ByVal f As Func(Of Boolean)) As Boolean
+        CCProcessor.Approve = True
+        Try
+            Return f()
+        Finally
+            CCProcessor.Approve = False
+        End Try
     End Function
 
     Private Shared Function CardPayment(ByVal number As String, ByVal expYear As Integer) As OrderPayment
@@ -124,12 +143,7 @@ Public Class PaymentTests
         Using New WebRequestScope("", Site)
             Settings(True)
             Dim o As Order = NewOrder(CardPayment(Visa, Date.Today.Year + 1))
-            CCProcessor.Approve = True
-            Try
-                Assert.True(ReceiveInitialOrderPaymentPipeline.Run(o).Result)
-            Finally
-                CCProcessor.Approve = False
-            End Try
+            Assert.True(Approved(Function() ReceiveInitialOrderPaymentPipeline.Run(o).Result))
             o = OrderServices.GetExistingOrder(o.ID)
             Assert.Equal(OrderPaymentStatus.Charged, o.PaymentStatus)
             Dim settle As OrderPayment = Array.Find(o.Payments, Function(p) p.PaymentType = Interfaces.PaymentRecordType.Settle)
@@ -146,12 +160,7 @@ Public Class PaymentTests
                 HttpContext.Current.Application(setting(0)) = setting(1)
             Next
             Dim o As Order = NewOrder(CardPayment(Visa, Date.Today.Year + 1))
-            CCProcessor.Approve = True
-            Try
-                Assert.True(ReceiveOrderPipeline.Run(o).Result)
-            Finally
-                CCProcessor.Approve = False
-            End Try
+            Assert.True(Approved(Function() ReceiveOrderPipeline.Run(o).Result))
             o = OrderServices.GetExistingOrder(o.ID)
             Assert.NotEqual("", o.CompletedOrderID)
             Assert.Equal(OrderPaymentStatus.Charged, o.PaymentStatus)
@@ -164,12 +173,7 @@ Public Class PaymentTests
         Using New WebRequestScope("", Site)
             Settings(False)
             Dim o As Order = NewOrder(CardPayment(Visa, Date.Today.Year + 1))
-            CCProcessor.Approve = True
-            Try
-                Assert.True(ReceiveInitialOrderPaymentPipeline.Run(o).Result)
-            Finally
-                CCProcessor.Approve = False
-            End Try
+            Assert.True(Approved(Function() ReceiveInitialOrderPaymentPipeline.Run(o).Result))
             o = OrderServices.GetExistingOrder(o.ID)
             Assert.Equal(OrderPaymentStatus.Authorized, o.PaymentStatus)
             Assert.Equal(1, o.Payments.Length)
@@ -183,14 +187,7 @@ Public Class PaymentTests
         Using New WebRequestScope("", Site)
             Settings(True)
             Dim o As Order = NewOrder(CardPayment("4111111111111112", Date.Today.Year + 1))
-            CCProcessor.Approve = True
-            Dim r As OrderPipelineResponse
-            Try
-                r = ReceiveInitialOrderPaymentPipeline.Run(o)
-            Finally
-                CCProcessor.Approve = False
-            End Try
-            Assert.False(r.Result)
+            Assert.False(Approved(Function() ReceiveInitialOrderPaymentPipeline.Run(o).Result))
             o = OrderServices.GetExistingOrder(o.ID)
             Assert.Equal(OrderStatusCode.ProblemOrder, o.StatusCode)
             Assert.Equal(OrderPaymentStatus.PaymentError, o.PaymentStatus)

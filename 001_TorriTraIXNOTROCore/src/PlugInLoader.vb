@@ -112,8 +112,8 @@ Public NotInheritable Class PlugInLoader
 		If (Not detectedPlugIns Is Nothing) Then
 			Dim i As Integer = 0
 			For i = 0 To detectedPlugIns.Length - 1
-                ' An object that is not a TorriTraPlugin makes CType throw here.
-                bvsPlugin = CType(PlugInLoader.CreateInstance(detectedPlugIns(i)), TorriTraPlugin)
+                ' An object that is not a TorriTraPlugin is skipped.
+                bvsPlugin = TryCast(PlugInLoader.CreateInstance(detectedPlugIns(i)), TorriTraPlugin)
 				If (Not bvsPlugin Is Nothing) Then
 					If bvsPlugin.ComponentID = componentID Then
                         bvsPlugin.AssemblyFileName = Path.GetFileName(detectedPlugIns(i).AssemblyPath)
