@@ -199,8 +199,8 @@ Public Class PaymentTests
         Using New WebRequestScope("", Site)
             Settings(True)
             Dim op As New OrderPayment
-            op.PaymentMethod = Interfaces.PaymentMethod.Check
-            op.CheckNumber = "1001"
+            op.PaymentMethod = Interfaces.PaymentMethod.PurchaseOrder
+            op.PurchaseOrderNumber = "PO-1001"
             Dim o As Order = NewOrder(op)
             Assert.True(ReceiveInitialOrderPaymentPipeline.Run(o).Result)
             Assert.Equal(OrderPaymentStatus.Authorized, OrderServices.GetExistingOrder(o.ID).PaymentStatus)

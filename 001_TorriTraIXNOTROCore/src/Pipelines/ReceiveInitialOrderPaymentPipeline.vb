@@ -32,7 +32,7 @@ Namespace Pipelines
                 ' GiftCertificate leave paymentReceived False, so such orders become problem
                 ' orders below.
                 Select Case o.Payments(paymentMethodIndex).PaymentMethod
-                    Case Interfaces.PaymentMethod.Check, Interfaces.PaymentMethod.BVCheckout, Interfaces.PaymentMethod.GoogleCheckout, Interfaces.PaymentMethod.AmazonPayments, Interfaces.PaymentMethod.ClickandBuy, Interfaces.PaymentMethod.SiteCredit, Interfaces.PaymentMethod.Wire
+                    Case Interfaces.PaymentMethod.Check, Interfaces.PaymentMethod.Cash, Interfaces.PaymentMethod.PurchaseOrder, Interfaces.PaymentMethod.Telephone, Interfaces.PaymentMethod.Fax, Interfaces.PaymentMethod.Email, Interfaces.PaymentMethod.BVCheckout, Interfaces.PaymentMethod.GoogleCheckout, Interfaces.PaymentMethod.AmazonPayments, Interfaces.PaymentMethod.ClickandBuy, Interfaces.PaymentMethod.SiteCredit, Interfaces.PaymentMethod.Wire
                         o.PaymentStatus = Orders.OrderPaymentStatus.Authorized
                         paymentReceived = True
                     Case Interfaces.PaymentMethod.CreditCard
