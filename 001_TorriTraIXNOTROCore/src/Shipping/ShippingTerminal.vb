@@ -30,7 +30,7 @@ Namespace Shipping
 				If Not currentCountry Is Nothing Then
 					' A positive state code selects the country-and-state query. Otherwise only
 					' the country is used.
-					If 0 < CDbl(currentOrder.Packages(0).DestinationAddress.StateCode) Then
+					If 0 < Val(currentOrder.Packages(0).DestinationAddress.StateCode) Then
 						''' We have country and state info.
 						allShipMethods = TorriTra.IXNOTRO.Core.ShippingServices.GetAllShippingMethods(currentCountry.Code, CInt(currentOrder.Packages(0).DestinationAddress.StateCode))
 					Else
