@@ -1,0 +1,237 @@
+Imports System.Web
+Imports TorriTra.IXNOTRO.Core
+Imports TorriTra.IXNOTRO.Core.Orders
+Imports TorriTra.IXNOTRO.Core.Shipping
+
+''' <summary>
+''' Starts the carriers' stand-in (stubs/Carriers) when nothing answers on 127.0.0.1:8091, and
+''' stops exactly that process afterwards.
+''' </summary>
+Public Class CarriersFixture
+    Implements IDisposable
+    Private _started As Diagnostics.Process
+
+    Public Sub New()
+        Try
+            Using c As New Net.Sockets.TcpClient("127.0.0.1", 8091)
+            End Using
+        Catch ex As Net.Sockets.SocketException
+            Dim exe As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "Carriers", "bin", "Debug", "net48", "CarriersStandIn.exe"))
+            _started = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", """" & exe & """ 8091") With {.UseShellExecute = False})
+            Threading.Thread.Sleep(1500)
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _started IsNot Nothing AndAlso Not _started.HasExited Then _started.Kill()
+    End Sub
+End Class
+
+Public Class ShippingTests
+    Implements IClassFixture(Of CarriersFixture)
+
+    Private Shared Sub Settings()
+        WebAppSettings.Load()
+        HttpContext.Current.Application("UPSRestrictions") = "0"
+    End Sub
+
+    Private Shared Function Addr(ByVal postal As String, ByVal country As String, Optional ByVal state As String = "") As Contacts.Address
+        Dim a As New Contacts.Address
+        a.FirstName = "Sam"
+        a.LastName = "Shipper"
+        a.StreetLine1 = "2 Dock Rd"
+        a.City = "Port"
+        a.StateCode = state
+        a.PostalCode = postal
+        a.CountryCode = country
+        Return a
+    End Function
+
+    ' A method allowed to ship to the country, with rate-table levels given as total, charge, ...
+    Private Shared Function NewMethod(ByVal type As ShippingMethodType2, ByVal country As String, ByVal adj As Decimal, ByVal adjType As ShippingMethodAdjustmentType, ByVal ParamArray levels As Decimal()) As ShipMethod
+        Dim m As New ShipMethod
+        m.Name = "M" & Guid.NewGuid.ToString("N").Substring(0, 10)
+        m.Type = type
+        m.Adjustment = adj
+        m.AdjustmentType = adjType
+        m.Save()
+        Assert.True(m.AddCountryRestriction(country))
+        For i As Integer = 0 To levels.Length - 1 Step 2
+            Assert.True(m.CreateNewLevel(levels(i), levels(i + 1)))
+        Next
+        Return m
+    End Function
+
+    Private Shared Function Line(ByVal price As Decimal, ByVal qty As Integer, ByVal weight As Double, ByVal shipCost As Decimal) As OrderItem
+        Dim p As New Catalog.Product
+        p.ID = "S" & Guid.NewGuid.ToString("N").Substring(0, 12)
+        p.ProductName = "Ship " & p.ID
+        p.SitePrice = price
+        CatalogServices.Products.CreateNewProduct(p)
+        Dim oi As New OrderItem
+        oi.ProductID = p.ID
+        oi.DisplayName = p.ProductName
+        oi.Qty = qty
+        oi.SitePrice = price
+        oi.AdjustedSitePrice = price
+        oi.Weight = weight
+        oi.ShippingCost = shipCost
+        oi.InventoryKey = "0"
+        Return oi
+    End Function
+
+    ' An order of two lines (10 x 2 at 1.5 lb with 0.50 item shipping each, 5 x 1 at 2 lb) from
+    ' ZIP 10001 to dest, the second line split into its own package: 3 lb and 2 lb.
+    Private Shared Function ShipOrder(ByVal dest As Contacts.Address, Optional ByVal secondWeight As Double = 2) As Order
+        Dim o As Order = OrderServices.GetNewOrder()
+        Assert.True(OrderServices.AddItemToCart(Line(10D, 2, 1.5, 0.5D), o.ID))
+        Assert.True(OrderServices.AddItemToCart(Line(5D, 1, secondWeight, 0D), o.ID))
+        o = OrderServices.GetExistingOrder(o.ID)
+        o.SubTotal = 25D
+        Assert.True(o.GeneratePackages())
+        Dim p As Package = o.Packages(0)
+        p.SourceAddress = Addr("10001", "US")
+        p.DestinationAddress = dest
+        Assert.True(ShippingServices.Packages.Update(p))
+        o = OrderServices.GetExistingOrder(o.ID)
+        Assert.True(o.SplitItemFromPackage(CType(o.GetShippingItems(1), OrderItem), dest))
+        o = OrderServices.GetExistingOrder(o.ID)
+        Assert.Equal(2, o.Packages.Length)
+        Return o
+    End Function
+
+    Private Shared Function Quote(ByVal o As Order, ByVal m As ShipMethod) As AvailableShippingMethod
+        Return Array.Find(ShippingServices.GetAvailableShippingMethodsForOrder(o), Function(a) a.ServiceCode = CStr(m.ID))
+    End Function
+
+    Private Shared Sub Drop(ByVal ParamArray methods As ShipMethod())
+        For Each m As ShipMethod In methods
+            If m IsNot Nothing Then m.DeleteMethod(CStr(m.ID))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ShipMethodsRegionsAndCountries()
+        Using New WebRequestScope()
+            Settings()
+            Dim m As ShipMethod = NewMethod(ShippingMethodType2.ByPrice, "CA", 0D, ShippingMethodAdjustmentType.DollarAmount)
+            Try
+                Dim back As New ShipMethod
+                Assert.True(back.Load(m.ID))
+                back.Name &= "x"
+                back.Type = ShippingMethodType2.ByWeight
+                back.Adjustment = 2.5D
+                back.AdjustmentType = ShippingMethodAdjustmentType.Percentage
+                Assert.True(back.Update())
+                Assert.True(m.Load(m.ID))
+                Assert.Equal(back.Name, m.Name)
+                Assert.Equal(ShippingMethodType2.ByWeight, m.Type)
+                Assert.Equal(2.5D, m.Adjustment)
+                Assert.Equal(ShippingMethodAdjustmentType.Percentage, m.AdjustmentType)
+                Assert.Single(ShippingServices.GetAllShippingMethods().Select("ID = " & m.ID))
+                ' the whole country while none of its regions is listed; then only the listed region
+                Assert.Single(ShippingServices.GetAllShippingMethods("CA").Select("ID = " & m.ID))
+                Assert.Single(ShippingServices.GetAllShippingMethods("CA", 52).Select("ID = " & m.ID))
+                Assert.Empty(ShippingServices.GetAllShippingMethods("US").Select("ID = " & m.ID))
+                Assert.True(m.AddRegionRestriction("60"))
+                Assert.Single(ShippingServices.GetAllShippingMethods("CA", 60).Select("ID = " & m.ID))
+                Assert.Empty(ShippingServices.GetAllShippingMethods("CA", 52).Select("ID = " & m.ID))
+                Assert.Empty(ShippingServices.GetAllShippingMethods("CA").Select("ID = " & m.ID))
+                Assert.Equal("ON", m.GetRegions().Rows(0)("Abbreviation"))
+                Assert.Empty(m.GetNOTRegions().Select("ID = 60"))
+                Assert.Equal("CA", m.GetCountries().Rows(0)("Code"))
+                Assert.Empty(m.GetNOTCountries().Select("Code = 'CA'"))
+                Assert.True(m.DelRegionRestriction("60"))
+                Assert.True(m.DelCountryRestriction("CA"))
+                Assert.Equal(0, m.GetRegions().Rows.Count + m.GetCountries().Rows.Count)
+                Assert.False(m.AddCountryRestriction("XX"))
+            Finally
+                Assert.True(m.DeleteMethod(CStr(m.ID)))
+            End Try
+            Assert.False(New ShipMethod().Load(m.ID))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RateTableLevels()
+        Using New WebRequestScope()
+            Settings()
+            Dim m As ShipMethod = NewMethod(ShippingMethodType2.ByPrice, "US", 0D, ShippingMethodAdjustmentType.DollarAmount, 0D, 3D, 20D, 7D)
+            Try
+                Assert.False(m.CreateNewLevel(20, 9D))
+                Dim levels As DataTable = m.GetLevels()
+                Assert.Equal({0D, 20D}, {CDec(levels.Rows(0)("Total")), CDec(levels.Rows(1)("Total"))})
+                Dim data As New DataLayer.DataFunctions(WebAppSettings.ConnectionString)
+                Assert.Equal(7D, data.ShipTable_GetChargeLevel(m.ID, 25D))
+                Assert.True(m.UpdateLevel(CInt(levels.Rows(1)("ID")), 30, 8D))
+                Assert.Equal(3D, data.ShipTable_GetChargeLevel(m.ID, 25D))
+                Assert.True(m.DeleteLevel(CInt(levels.Rows(0)("ID"))))
+                ' below the lowest level there is no charge
+                Assert.Equal(-1D, data.ShipTable_GetChargeLevel(m.ID, 25D))
+                Assert.Equal(8D, data.ShipTable_GetChargeLevel(m.ID, 30D))
+            Finally
+                Drop(m)
+            End Try
+        End Using
+    End Sub
+
+    ' Subtotal 25, weight 5 lb, 3 items; every method also gets the items' own 1.00 shipping.
+    <Fact>
+    Public Sub QuoteWithTheTableProvidersCheapestFirst()
+        Using New WebRequestScope()
+            Settings()
+            Dim byPrice, byWeight, byCount, perItem, tooHigh As ShipMethod
+            byPrice = NewMethod(ShippingMethodType2.ByPrice, "US", 1D, ShippingMethodAdjustmentType.DollarAmount, 0D, 3D, 20D, 7D)
+            byWeight = NewMethod(ShippingMethodType2.ByWeight, "US", 50D, ShippingMethodAdjustmentType.Percentage, 0D, 2D, 5D, 4D)
+            byCount = NewMethod(ShippingMethodType2.ByItemCount, "US", -10D, ShippingMethodAdjustmentType.Percentage, 0D, 5D, 3D, 9D)
+            perItem = NewMethod(ShippingMethodType2.PerItem, "US", 0D, ShippingMethodAdjustmentType.DollarAmount, 0D, 1.5D)
+            tooHigh = NewMethod(ShippingMethodType2.ByPrice, "US", 0D, ShippingMethodAdjustmentType.DollarAmount, 100D, 1D)
+            Try
+                ' the destination has no state code: the methods of the country
+                Dim o As Order = ShipOrder(Addr("90210", "US"))
+                HttpContext.Current.Application("UPSRestrictions") = "1"
+                Dim all As AvailableShippingMethod() = ShippingServices.GetAvailableShippingMethodsForOrder(o)
+                Dim mine As AvailableShippingMethod() = Array.FindAll(all, Function(a) Array.Exists({perItem, byWeight, byPrice, byCount}, Function(m) CStr(m.ID) = a.ServiceCode))
+                Assert.Equal({CStr(perItem.ID), CStr(byWeight.ID), CStr(byPrice.ID), CStr(byCount.ID)}, Array.ConvertAll(mine, Function(a) a.ServiceCode))
+                Assert.Equal({5.5D, 7D, 9D, 9.1D}, Array.ConvertAll(mine, Function(a) a.Cost))
+                Assert.Equal(ShippingMethodType2.ByItemCount, mine(3).ShippingType)
+                Assert.Equal(byCount.Name, mine(3).DisplayName)
+                Assert.Null(Quote(o, tooHigh))
+                For i As Integer = 1 To all.Length - 1
+                    Assert.True(all(i - 1).Cost <= all(i).Cost)
+                Next
+                ' a destination no method serves
+                Assert.Empty(ShippingServices.GetAvailableShippingMethodsForOrder(ShipOrder(Addr("3000", "AU"))))
+            Finally
+                Drop(byPrice, byWeight, byCount, perItem, tooHigh)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ApplyAndClearAMethod()
+        Using New WebRequestScope()
+            Settings()
+            Dim m As ShipMethod = NewMethod(ShippingMethodType2.ByPrice, "US", 0D, ShippingMethodAdjustmentType.DollarAmount, 0D, 6D)
+            Try
+                Dim o As Order = ShipOrder(Addr("90210", "US", "5"))
+                Dim q As AvailableShippingMethod = Quote(o, m)
+                Assert.Equal(7D, q.Cost)
+                Assert.True(ShippingServices.ApplyAvailableShippingMethodToOrder(o, q))
+                o = OrderServices.GetExistingOrder(o.ID)
+                Assert.Equal({7D, 0D}, {o.Packages(0).ShippingCost, o.Packages(1).ShippingCost})
+                Assert.All(o.Packages, Sub(p) Assert.Equal(m.Name, p.ShippingMethodName))
+                Assert.Equal(ShippingMethodType2.ByPrice, o.Packages(1).ShippingType)
+                q.Cost = -1D
+                Assert.False(ShippingServices.ApplyAvailableShippingMethodToOrder(o, q))
+                Assert.True(ShippingServices.ClearAllShippingMethodsFromOrder(o))
+                o = OrderServices.GetExistingOrder(o.ID)
+                Assert.All(o.Packages, Sub(p) Assert.Equal("Unknown", p.ShippingMethodName))
+                Assert.All(o.Packages, Sub(p) Assert.Equal(ShippingMethodType2.None, p.ShippingType))
+                Assert.False(ShippingServices.ClearAllShippingMethodsFromOrder(Nothing))
+            Finally
+                Drop(m)
+            End Try
+        End Using
+    End Sub
+End Class
