@@ -371,8 +371,8 @@ Namespace Shipping.USPostal
 			xw.Close()
 			' The UTF-8 writer puts a byte-order mark before the XML. The next line drops that
 			' leading character so the query text starts with "<".
-			usposOption = New String(System.Text.Encoding.UTF8.GetChars(ms.GetBuffer()))
-			If Not usposOption.StartsWith("<") Then usposOption = usposOption.Substring(1, usposOption.Length - 1)
+			usposOption = New String(System.Text.Encoding.UTF8.GetChars(ms.ToArray()))
+			If Not usposOption.StartsWith("<", StringComparison.Ordinal) Then usposOption = usposOption.Substring(1, usposOption.Length - 1)
 			xw = Nothing
 			ms = Nothing
 			Dim rest As String = "" ' HTTP response
@@ -581,8 +581,8 @@ Namespace Shipping.USPostal
 			xw.WriteEndElement()
 			xw.Flush()
 			xw.Close()
-			usposOption = New String(System.Text.Encoding.UTF8.GetChars(ms.GetBuffer()))
-			If Not usposOption.StartsWith("<") Then usposOption = usposOption.Substring(1, usposOption.Length - 1)
+			usposOption = New String(System.Text.Encoding.UTF8.GetChars(ms.ToArray()))
+			If Not usposOption.StartsWith("<", StringComparison.Ordinal) Then usposOption = usposOption.Substring(1, usposOption.Length - 1)
 			xw = Nothing
 			ms = Nothing
 			Dim rest As String = "" ' HTTP response
