@@ -1826,7 +1826,7 @@ Namespace Shipping.FedEx
                             bNetChargeFound = True
                         Case "ShipmentNetCharge"
                             objShipResponse.DiscountShipmentNetCharge = CDec(nChild.InnerText)
-                        Case "ShipmentNetCharge"
+                        Case "TotalRebate"
                             objShipResponse.DiscountTotalRebate = CDec(nChild.InnerText)
                     End Select
                     iChild += 1
@@ -1935,7 +1935,7 @@ Namespace Shipping.FedEx
                             objShipResponse.ListNetCharge = CDec(nChild.InnerText)
                         Case "ShipmentNetCharge"
                             objShipResponse.ListShipmentNetCharge = CDec(nChild.InnerText)
-                        Case "ShipmentNetCharge"
+                        Case "TotalRebate"
                             objShipResponse.ListTotalRebate = CDec(nChild.InnerText)
                     End Select
                     iChild += 1
