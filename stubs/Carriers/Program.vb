@@ -59,7 +59,7 @@ Public Module Program
             ElseIf path = "/ups/rate" Then
                 reply = Ups(body)
             ElseIf path = "/usps" Then
-                reply = Usps(req.QueryString("API"), req.QueryString("XML"))
+                reply = Usps(QueryValue(req.Url.Query, "API"), QueryValue(req.Url.Query, "XML"))
             Else
                 status = 404
                 reply = "<Error><Description>No carrier at " & req.Url.AbsolutePath & "</Description></Error>"
@@ -76,6 +76,16 @@ Public Module Program
         context.Response.OutputStream.Write(bytes, 0, bytes.Length)
         context.Response.OutputStream.Close()
     End Sub
+
+    ' The query value as sent, every character kept (the listener's own parsing drops some).
+    Private Function QueryValue(ByVal query As String, ByVal name As String) As String
+        For Each pair As String In query.TrimStart("?"c).Split("&"c)
+            If pair.StartsWith(name & "=", StringComparison.OrdinalIgnoreCase) Then
+                Return Uri.UnescapeDataString(pair.Substring(name.Length + 1).Replace("+", " "))
+            End If
+        Next
+        Return Nothing
+    End Function
 
     ' ---------------------------------------------------------------- rating
 
@@ -139,7 +149,9 @@ Public Module Program
     Private Function Load(ByVal xml As String) As XmlDocument
         Dim doc As New XmlDocument()
         doc.XmlResolver = Nothing
-        doc.LoadXml(xml.Trim().TrimStart(ChrW(&HFEFF)))
+        ' NUL is no XML character (Mono's parser would stop at it quietly)
+        If xml.IndexOf(ChrW(0)) >= 0 Then Throw New XmlException("Invalid character 0x00 in the document")
+        doc.LoadXml(xml)
         Return doc
     End Function
 
