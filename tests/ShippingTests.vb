@@ -234,4 +234,83 @@ Public Class ShippingTests
             End Try
         End Using
     End Sub
+    ' Carrier rates come from the stand-in: base + perLb * weight * zone; ZIP 10001 to 90210 is zone 7.
+    <Fact>
+    Public Sub UsPostalRatesDomesticAndInternational()
+        Using New WebRequestScope()
+            Settings()
+            Dim priority As ShipMethod = NewMethod(ShippingMethodType2.USPostalServicePriority, "US", 0D, ShippingMethodAdjustmentType.DollarAmount)
+            Dim ems As ShipMethod = NewMethod(ShippingMethodType2.USPostalServiceGlobalExpress, "GB", 10D, ShippingMethodAdjustmentType.Percentage)
+            Try
+                ' Priority 4.00 + 0.50/lb: 3 lb 14.50 and 2 lb 11.00, plus 1.00 item shipping
+                Dim q As AvailableShippingMethod = Quote(ShipOrder(Addr("90210", "US")), priority)
+                Assert.Equal(26.5D, q.Cost)
+                Assert.Equal(ShippingMethodType2.USPostalServicePriority, q.ShippingType)
+                Assert.Null(Quote(ShipOrder(Addr("00001", "US")), priority))
+                ' EMS 25.00 + 2.50/lb, zone 9: 92.50 + 70.00, 10% more, plus 1.00
+                q = Quote(ShipOrder(Addr("SW1A 1AA", "GB")), ems)
+                Assert.Equal("Global Express Mail (EMS)", q.DisplayName)
+                Assert.Equal(179.75D, q.Cost)
+            Finally
+                Drop(priority, ems)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpsRatesAndCodes()
+        Using New WebRequestScope()
+            Settings()
+            Dim ground As ShipMethod = NewMethod(ShippingMethodType2.UPSGround, "US", 0D, ShippingMethodAdjustmentType.DollarAmount)
+            Try
+                Dim o As Order = ShipOrder(Addr("90210", "US"))
+                ' without an access license the server refuses to rate
+                Assert.Null(Quote(o, ground))
+                HttpContext.Current.Application("Shipping_UPS_License") = "LIC1"
+                Assert.True(ShippingServices.IsUpsRegistered())
+                ' Ground 5.50 + 0.55/lb: 17.05 and 13.20, plus 1.00
+                Assert.Equal(31.25D, Quote(o, ground).Cost)
+            Finally
+                Drop(ground)
+            End Try
+            Assert.Equal(3, Shipping.UPS.OnlineTools.TranslateBVShipMethodToUPSCode(Interfaces.ShippingMethodType.UPSGround))
+            Assert.Equal(3, Shipping.UPS.OnlineTools.TranslateBVShipMethodToUPSCode(Interfaces.ShippingMethodType.FedExGround))
+            Assert.Equal(Interfaces.ShippingMethodType.UPSExpressSaverUS, Shipping.UPS.OnlineTools.TranslateUPSCodeToBVShipType(65))
+            Assert.Equal(Interfaces.ShippingMethodType.UPSStandard, Shipping.UPS.OnlineTools.TranslateUPSCodeToBVShipType(99))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FedExRatesPerPackageWithHeavyOnesSplit()
+        Using New WebRequestScope()
+            Settings()
+            Dim ground As ShipMethod = NewMethod(ShippingMethodType2.FedExGround, "US", 0D, ShippingMethodAdjustmentType.DollarAmount)
+            Try
+                ' Ground 6.00 a box + 0.60/lb: 18.60 and 14.40, plus 1.00
+                Assert.Equal(34D, Quote(ShipOrder(Addr("90210", "US")), ground).Cost)
+                ' 150 lb goes as three boxes: 18.00 + 630.00
+                Assert.Equal(667.6D, Quote(ShipOrder(Addr("90210", "US"), 150), ground).Cost)
+                ' a package without weight gets the server's error, and the method is not offered
+                Assert.Null(Quote(ShipOrder(Addr("90210", "US"), 0), ground))
+            Finally
+                Drop(ground)
+            End Try
+            Dim r As New FedEx.ShipRequest
+            r.FDXURL = WebAppSettings.FedExServiceURL
+            r.CarrierCode = FedEx.ShipRequest.CarrierCodes.FDXG
+            r.ServiceType = FedEx.ShipRequest.ServiceTypes.FEDEXGROUND
+            r.Origin = New FedEx.ShipEntity
+            r.Origin.LoadFromAddress(Addr("10001", "US"))
+            r.Destination = New FedEx.ShipEntity
+            r.Destination.LoadFromAddress(Addr("90210", "US"))
+            r.AddPackage(New FedEx.Package)
+            r.TotalWeight = 3
+            Dim reply As FedEx.ShipResponse = r.SendFDXRateRequest()
+            Assert.Equal({18.6D, 16.74D, 1.86D}, {reply.ListNetCharge, reply.DiscountNetCharge, reply.DiscountTotalRebate})
+            r.Destination.LoadFromAddress(Addr("0000", "US"))
+            reply = r.SendFDXRateRequest()
+            Assert.Equal("ERROR", reply.StatusCode)
+            Assert.Contains("Unknown postal code", reply.ErrorMessage)
+        End Using
+    End Sub
 End Class
