@@ -313,4 +313,77 @@ Public Class ShippingTests
             Assert.Contains("Unknown postal code", reply.ErrorMessage)
         End Using
     End Sub
+    <Fact>
+    Public Sub PackagesTheirItemsSizeAndStatus()
+        Using New WebRequestScope()
+            Settings()
+            Dim o As Order = ShipOrder(Addr("90210", "US"))
+            Dim p As Package = o.Packages(0)
+            Dim items As ArrayList = ShippingServices.Packages.GetItemsForPackage(p.ID)
+            Assert.Single(items)
+            Dim oi As OrderItem = CType(items(0), OrderItem)
+            oi.Length = 10
+            oi.Width = 4
+            oi.Height = 3
+            Assert.True(OrderServices.OrderItems.Update(oi))
+            ' Qty 2 of 10 x 4 x 3 at 1.5 lb: length 10, width and height the root of 240 / 10
+            ShippingServices.Packages.TotalPackageDimensions(p)
+            Assert.Equal({10, Math.Sqrt(24), Math.Sqrt(24), 3}, {p.Length, p.Width, p.Height, p.Weight})
+            Assert.Equal(PackageShippingStatus.Unshipped, ShippingServices.Packages.GetPackageShippingStatus(p))
+            oi.QtyShipped = 1
+            OrderServices.OrderItems.Update(oi)
+            Assert.Equal(PackageShippingStatus.PartialShipment, ShippingServices.Packages.GetPackageShippingStatus(p))
+            oi.QtyShipped = 2
+            OrderServices.OrderItems.Update(oi)
+            Assert.Equal(PackageShippingStatus.Shipped, ShippingServices.Packages.GetPackageShippingStatus(p))
+
+            Dim n As New Package
+            n.DestinationAddress = Addr("K1A 0B1", "CA", "60")
+            n.TrackingNumber = "1Z" & Guid.NewGuid.ToString("N").Substring(0, 8)
+            n.ShipDate = New Date(2024, 5, 6)
+            n.ShippingCost = 4.25D
+            Assert.True(ShippingServices.Packages.CreateNew(n))
+            Dim back As Package = ShippingServices.Packages.GetPackageByID(n.ID)
+            Assert.Equal({n.TrackingNumber, "K1A 0B1", "60"}, {back.TrackingNumber, back.DestinationAddress.PostalCode, back.DestinationAddress.StateCode})
+            Assert.Equal(New Date(2024, 5, 6), back.ShipDate.Date)
+            Assert.Equal(4.25D, back.ShippingCost)
+            back.Weight = 7.5
+            Assert.True(ShippingServices.Packages.Update(back))
+            Assert.Equal(7.5, ShippingServices.Packages.GetPackageByID(n.ID).Weight)
+            Assert.Empty(ShippingServices.Packages.GetItemsForPackage(n.ID))
+            Assert.True(ShippingServices.Packages.Delete(n.ID))
+            Assert.Equal("", ShippingServices.Packages.GetPackageByID(n.ID).TrackingNumber)
+            Assert.False(ShippingServices.Packages.Delete(n.ID))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrackingLinksRegistrationAndTypeNames()
+        Using New WebRequestScope()
+            Settings()
+            Dim app As HttpApplicationState = HttpContext.Current.Application
+            app("ShipURL_FedEx") = "https://fedex.example/t?n="
+            app("ShipURL_UPS") = "https://ups.example/t?n="
+            app("ShipURL_USPS") = "https://usps.example/t?n="
+            Assert.Equal("<a href=""https://fedex.example/t?n=7946"" target=""_blank"">7946</a>", ShippingServices.GenerateTrackingLink("7946", Interfaces.ShippingMethodType.FedExGround))
+            Assert.Contains("https://ups.example/t?n=1Z9""", ShippingServices.GenerateTrackingLink("1Z9", Interfaces.ShippingMethodType.UPSSecondDayAir))
+            Assert.Contains("https://usps.example/t?n=94""", ShippingServices.GenerateTrackingLink("94", Interfaces.ShippingMethodType.USPostalServiceMedia))
+            Assert.Equal("X1", ShippingServices.GenerateTrackingLink("X1", CType(3, Interfaces.ShippingMethodType)))
+
+            app("Shipping_USPS_Username") = "user"
+            app("Shipping_USPS_Password") = ""
+            Assert.False(ShippingServices.IsUSPostalRegistered())
+            app("Shipping_USPS_Password") = "pw"
+            Assert.True(ShippingServices.IsUSPostalRegistered())
+            Assert.True(ShippingServices.IsFedExRegistered())
+            app("FedExMeterNumber") = " "
+            Assert.False(ShippingServices.IsFedExRegistered())
+            app("Shipping_UPS_License") = ""
+            Assert.False(ShippingServices.IsUpsRegistered())
+
+            Assert.Equal("BV - By Price", ShippingServices.GetShippingMethodTypeName(ShippingMethodType2.ByPrice))
+            Assert.Equal("US Postal Service - Global Express Mail (EMS)", ShippingServices.GetShippingMethodTypeName(ShippingMethodType2.USPostalServiceGlobalExpress))
+            Assert.Null(ShippingServices.GetShippingMethodTypeName(CType(999, ShippingMethodType2)))
+        End Using
+    End Sub
 End Class
