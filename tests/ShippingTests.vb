@@ -87,7 +87,6 @@ Public Class ShippingTests
         Assert.True(OrderServices.AddItemToCart(Line(10D, 2, 1.5, 0.5D), o.ID))
         Assert.True(OrderServices.AddItemToCart(Line(5D, 1, secondWeight, 0D), o.ID))
         o = OrderServices.GetExistingOrder(o.ID)
-        o.SubTotal = 25D
         Assert.True(o.GeneratePackages())
         Dim p As Package = o.Packages(0)
         p.SourceAddress = Addr("10001", "US")
