@@ -3,9 +3,9 @@ Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
 
 ' Debian's xsp4 (4.2) was built against a Mono.Security that still held the SSL types below; the Mono 6.8
-' runtime's no longer does, so xsp4 stops on its first type load. example/start re-assembles xsp4.exe with
-' these names taken from this small library instead. They carry only what xsp4 names: the example serves
-' plain HTTP, and an HTTPS connection is refused.
+' runtime's no longer does, so xsp4 stops on its first type load. example/start runs a copy of xsp4.exe whose
+' reference to Mono.Security names this small library (Xsp4.Security) instead. It holds only what xsp4 names:
+' the example serves plain HTTP, and an HTTPS connection is refused.
 Namespace Mono.Security.Protocol.Tls
 
     <System.Flags()> _
