@@ -7,7 +7,8 @@ Imports TorriTra.IXNOTRO.Core.Orders
 Imports TorriTra.IXNOTRO.DataLayer
 
 ''' <summary>
-''' The web farm jobs against example sites that each test starts (example/start) on its own ports and stops again.
+''' The web farm jobs, and the example's page, against example sites that each test starts (example/start) on its own
+''' ports and stops again.
 ''' </summary>
 Public Class WebFarmTests
 
@@ -89,6 +90,25 @@ Public Class WebFarmTests
         Finally
             Example("stop", 18083)
             Example("stop", 18084)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ExamplePageShowsTheSeededCatalogThroughTheControls()
+        Try
+            Example("start", 18085)
+            Using client As New Net.WebClient
+                Dim page As String = client.DownloadString("http://127.0.0.1:18085/Default.aspx")
+                Assert.Contains("title=""Kitchen"">Kitchen</a>", page)
+                Assert.Contains(">Copper Kettle</a></div><div class=""SingleProductDisplayPrice"">", page)
+                Assert.Contains("<span class=""SitePriceDiscounted"">$21.00</span>", page)
+                Assert.Contains(">Porcelain Teapot</a>", page)
+                Assert.Contains("images/buttons/AddToCart.gif", page)
+                ' the product of the Amazon type shows the stand-in's item
+                Assert.Contains(">Stand-in Cookbook, Second Edition</a>", page)
+            End Using
+        Finally
+            Example("stop", 18085)
         End Try
     End Sub
 
