@@ -6,12 +6,8 @@ Public Class OrderMailTests
 
     ' The messages the mail sink kept for one recipient (its Maildir is stubs/run/mail under the checkout).
     Private Shared Function MailTo(ByVal address As String) As String()
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until Directory.Exists(Path.Combine(dir.FullName, "stubs", "run", "mail", "new"))
-            dir = dir.Parent
-        Loop
         Dim found As New Collections.Generic.List(Of String)
-        For Each f As FileInfo In New DirectoryInfo(Path.Combine(dir.FullName, "stubs", "run", "mail", "new")).GetFiles()
+        For Each f As FileInfo In CatalogItemsTests.MailFolder().GetFiles()
             If f.LastWriteTime > Now.AddMinutes(-10) Then
                 Dim text As String = File.ReadAllText(f.FullName)
                 If text.Contains("To: <" & address & ">") Then found.Add(text)

@@ -1,4 +1,3 @@
-Imports System.Diagnostics
 Imports System.IO
 Imports System.Web
 Imports System.Web.UI
