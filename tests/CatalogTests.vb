@@ -115,6 +115,27 @@ Public Class CatalogTests
     End Sub
 
     <Fact>
+    Public Sub CategoryStoredWithoutADisplayTypePagesAsAGrid()
+        ' As example/seed.sql stores a category: no display type given.
+        Dim helper As New SQLDataHelper
+        helper.ConnectionString = WebAppSettings.ConnectionString
+        Dim req As New DataRequest
+        req.Command = "ixnotro_Category_i"
+        req.CommandType = CommandType.StoredProcedure
+        req.AddParameter("@Name", Unique("Seeded"))
+        req.AddParameter("@GridColumns", 1)
+        req.AddParameter("@GridRows", 2)
+        Dim c As Category = CatalogServices.Categories.GetCategory(helper.ExecuteAndReadInteger(req, "NewID"))
+        For Each name As String In New String() {"A", "B", "C"}
+            Assert.True(CatalogServices.Categories.AddProductToCategory(c.ID, NewProduct(0, name, 1D).ID))
+        Next
+        Dim total As Integer = 0
+        Assert.Single(CatalogServices.Categories.GetProducts(c, 2, total, CategorySortOrder.ProductName).Rows)
+        Assert.Equal(3, total)
+        CatalogServices.Categories.DeleteCategory(c.ID)
+    End Sub
+
+    <Fact>
     Public Sub DeleteAllCategoriesEmptiesTheTree()
         Dim c As Category = CatalogServices.Categories.CreateNewCategory(Unique("Gone"), 0)
         CatalogServices.Categories.CreateNewCategory(Unique("Child"), c.ID)

@@ -173,6 +173,21 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub ARefusedLineTakesNoStock()
+        Using New WebRequestScope()
+            StoreSettings()
+            Setting("DisableStrictInventory", "0")
+            Dim oi As OrderItem = NewItem(3D, 0)
+            Dim p As Catalog.Product = CatalogServices.Products.GetProduct(oi.ProductID, True)
+            p.InventoryNotAvailableStatus = Catalog.ProductInventoryStatus.NotAvailable
+            p.InventoryAvailableQty = 5
+            Assert.True(CatalogServices.Products.Update(p))
+            Assert.False(OrderServices.AddItemToCart(oi, OrderServices.GetNewOrder().ID))
+            Assert.Equal(5, CatalogServices.Products.GetProduct(oi.ProductID, True).InventoryAvailableQty)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NotesCouponsAndPaymentsOfAnOrder()
         Using New WebRequestScope()
             StoreSettings()

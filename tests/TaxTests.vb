@@ -66,6 +66,29 @@ Public Class TaxTests
     End Sub
 
     <Fact>
+    Public Sub ARateOfThreeDecimalsIsKeptAndCharged()
+        Dim zip As String = Guid.NewGuid.ToString("N").Substring(0, 10)
+        Dim t As Tax = NewTax(zip, 8.875)
+        Try
+            Dim loaded As New Tax
+            Assert.True(loaded.Load(t.ID))
+            Assert.Equal(8.875, loaded.Rate)
+            Using New WebRequestScope()
+                PaymentTests.Settings(True)
+                HttpContext.Current.Application("ChargeTaxOnNonShippingItems") = "1"
+                Dim o As Order = PaymentTests.NewOrder(Nothing)
+                o.BillingAddress.CountryCode = "US"
+                o.BillingAddress.PostalCode = zip
+                o.Items(0).LineTotal = 790D
+                Assert.True(TaxServices.CalculateTaxForOrder(o, Nothing))
+                Assert.Equal(70.1125D, o.TaxTotal)
+            End Using
+        Finally
+            TaxServices.DeleteTax(t.ID)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TaxRulesAndClassesAreKept()
         Dim t As Tax = NewTax(Guid.NewGuid.ToString("N").Substring(0, 10), 7.25)
         t.RegionID = 12

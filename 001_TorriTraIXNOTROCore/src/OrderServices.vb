@@ -113,8 +113,8 @@ Partial Public NotInheritable Class OrderServices
 
     ''' <summary>
     ''' An ID below 1 means a new line. The line is saved before stock is taken, so a False result
-    ''' can still leave it on the order. With strict inventory on, stock drops by Qty, keyed unless
-    ''' InventoryKey is "0". Exceptions are logged and give False.
+    ''' can still leave it on the order. With strict inventory on, stock drops by Qty for a saved line,
+    ''' keyed unless InventoryKey is "0". Exceptions are logged and give False.
     ''' </summary>
     Private Shared Function AddItemToCartWorker(ByVal itemToAdd As Orders.OrderItem, ByVal orderID As Integer) As Boolean
         Dim success As Boolean = False
@@ -128,7 +128,7 @@ Partial Public NotInheritable Class OrderServices
                 success = OrderItems.Update(itemToAdd)
             End If
 
-            If Not (WebAppSettings.DisableStrictInventory) Then
+            If success AndAlso Not (WebAppSettings.DisableStrictInventory) Then
                 If (itemToAdd.InventoryKey <> "0") Then
                     If Not CatalogServices.ProductInventory.AdjustProductKeyInventory(itemToAdd.ProductID, itemToAdd.InventoryKey, -1 * itemToAdd.Qty) Then
                         success = False

@@ -233,10 +233,8 @@ Partial Public Class DataFunctions
         myCommand.AddParameter("@RegionCode", regionCode)
         myCommand.AddParameter("@PostalCode", postalCode)
         myCommand.AddParameter("@TaxClass", taxClass)
-        ' The rate is sent as culture-bound fixed-point text. With two decimal digits, a rate
-        ' of 0.0825 is sent as "0.08", so precision beyond the culture's digit count does not
-        ' reach the database.
-        myCommand.AddParameter("@Rate", rate.ToString("F", _Culture.NumberFormat))
+        ' The rate is sent as culture-bound text with all of its decimals.
+        myCommand.AddParameter("@Rate", rate.ToString(_Culture.NumberFormat))
         myCommand.Transactional = False
         myID = _Helper.ExecuteAndReadInteger(myCommand, "NewID")
         Return myID
@@ -255,7 +253,7 @@ Partial Public Class DataFunctions
             myCommand.AddParameter("@RegionCode", regionCode)
             myCommand.AddParameter("@PostalCode", postalCode)
             myCommand.AddParameter("@TaxClass", taxClass)
-            myCommand.AddParameter("@Rate", rate.ToString("F", _Culture.NumberFormat))
+            myCommand.AddParameter("@Rate", rate.ToString(_Culture.NumberFormat))
             myCommand.Transactional = False
             ' False when no tax row has this id.
             If _Helper.ExecuteNonQuery(myCommand) > 0 Then
