@@ -363,6 +363,30 @@ Public Class OrderTests
         End Using
     End Sub
 
+    ' The example site started (its Global's Application_Start): a current Chrome browser gets the cart cookie.
+    <Fact>
+    Public Sub TheExampleSiteWritesTheCartCookieForACurrentBrowser()
+        Dim defaultProvider As Configuration.HttpCapabilitiesProvider = Configuration.HttpCapabilitiesBase.BrowserCapabilitiesProvider
+        Try
+            Using New WebRequestScope(userAgent:="Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/131.0.0.0 Safari/537.36")
+                ExampleSite.Start()
+                StoreSettings()
+                Dim cart As Order = IXNOTRO2004Store.GetCurrentShoppingCart()
+                Assert.Equal(CStr(cart.ID), HttpContext.Current.Response.Cookies.Get("IXCart").Value)
+            End Using
+        Finally
+            Configuration.HttpCapabilitiesBase.BrowserCapabilitiesProvider = defaultProvider
+        End Try
+    End Sub
+
+    Private Class ExampleSite
+        Inherits StoreExample.Global
+
+        Public Shared Sub Start()
+            Call New ExampleSite().Application_Start(Nothing, EventArgs.Empty)
+        End Sub
+    End Class
+
     ' Not logged in: to the login page; logged in without the permission: to nopermission; with it: allowed.
     ' RunCheckout sends a cart without payment to the shipping and payment page and a ready one to confirmation.
     <Fact>

@@ -106,6 +106,10 @@ Public Class WebFarmTests
                 Assert.Contains("images/buttons/AddToCart.gif", page)
                 ' the product of the Amazon type shows the stand-in's item
                 Assert.Contains(">Stand-in Cookbook, Second Edition</a>", page)
+                ' where the search box sends the visitor
+                page = client.DownloadString("http://127.0.0.1:18085/Search.aspx?Keyword=kettle")
+                Assert.Contains(">Copper Kettle</a>", page)
+                Assert.DoesNotContain("Porcelain Teapot", page)
             End Using
         Finally
             Example("stop", 18085)

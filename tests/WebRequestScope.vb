@@ -27,10 +27,12 @@ Public Class WebRequestScope
         configSystem.SetValue(Nothing, original)
     End Sub
 
-    Public Sub New(Optional ByVal query As String = "", Optional ByVal physicalPath As String = Nothing)
+    Public Sub New(Optional ByVal query As String = "", Optional ByVal physicalPath As String = Nothing, Optional ByVal userAgent As String = Nothing)
         Dim request As New HttpRequest("default.aspx", "http://127.0.0.1:8080/default.aspx", query)
         Dim context As New HttpContext(request, New HttpResponse(Output))
-        If physicalPath IsNot Nothing Then
+        If userAgent IsNot Nothing Then
+            context = New HttpContext(New BrowserRequest(query, Output, userAgent))
+        ElseIf physicalPath IsNot Nothing Then
             ' The application path (Request.PhysicalApplicationPath) is the hosting domain's, read through a worker request.
             AppDomain.CurrentDomain.SetData(".appPath", physicalPath)
             context = New HttpContext(New Hosting.SimpleWorkerRequest("/", physicalPath, "default.aspx", query, Output))
@@ -40,6 +42,28 @@ Public Class WebRequestScope
         SessionStateUtility.AddHttpSessionStateToContext(context, session)
         HttpContext.Current = context
     End Sub
+
+    ''' <summary>A request that a browser sends: its User-Agent header is given.</summary>
+    Private Class BrowserRequest
+        Inherits Hosting.SimpleWorkerRequest
+
+        Private ReadOnly _userAgent As String
+
+        Public Sub New(ByVal query As String, ByVal output As TextWriter, ByVal userAgent As String)
+            MyBase.New("/", AppDomain.CurrentDomain.BaseDirectory, "default.aspx", query, output)
+            _userAgent = userAgent
+        End Sub
+
+        Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
+            If index = HeaderUserAgent Then Return _userAgent
+            Return MyBase.GetKnownRequestHeader(index)
+        End Function
+
+        ' Outside a hosted domain the base request maps no path, and a new cookie reads the site's configuration.
+        Public Overrides Function MapPath(ByVal path As String) As String
+            Return IO.Path.Combine(GetAppPathTranslated(), path.TrimStart("/"c))
+        End Function
+    End Class
 
     Public Sub Dispose() Implements IDisposable.Dispose
         HttpContext.Current = Nothing

@@ -5,12 +5,16 @@
 ' answers every GET whose query has Operation=ItemLookup by looking ItemId up in the items
 ' file it ships (items.xml beside the program, or the file given): a known ASIN gets an
 ' ItemLookupResponse with the item's title, list price, lowest new price and small image
-' address; an unknown one gets the reply's Items/Request/Errors/Error. Other requests get
-' an error document with status 400.
+' address; an unknown one gets the reply's Items/Request/Errors/Error. A GET under /images/
+' (the items' image addresses) gets a blank placeholder image. Other requests get an error
+' document with status 400.
 
 Public Module Program
 
     Private _items As XmlDocument
+
+    ' A blank (transparent) 1 x 1 GIF picture.
+    Private Const BlankGif As String = "R0lGODlhAQABAIAAAAAAAP///yH5BAEAAAAALAAAAAABAAEAAAIBRAA7"
 
     Public Function Main(ByVal args As String()) As Integer
         Dim port As Integer = 8092
@@ -50,7 +54,11 @@ Public Module Program
         Dim itemId As String = query("ItemId")
         Dim status As Integer = 200
         Dim body As Byte()
-        If operation <> "ItemLookup" OrElse String.IsNullOrEmpty(itemId) Then
+        Dim contentType As String = "text/xml; charset=utf-8"
+        If context.Request.Url.AbsolutePath.StartsWith("/images/", StringComparison.OrdinalIgnoreCase) Then
+            body = Convert.FromBase64String(BlankGif)
+            contentType = "image/gif"
+        ElseIf operation <> "ItemLookup" OrElse String.IsNullOrEmpty(itemId) Then
             status = 400
             body = ErrorReply("AWS.MissingParameters", "The request must be Operation=ItemLookup with an ItemId.")
         Else
@@ -60,7 +68,7 @@ Public Module Program
         Console.WriteLine(context.Request.HttpMethod & " " & context.Request.RawUrl & " -> " & status.ToString(CultureInfo.InvariantCulture))
         Dim bytes As Byte() = body
         context.Response.StatusCode = status
-        context.Response.ContentType = "text/xml; charset=utf-8"
+        context.Response.ContentType = contentType
         context.Response.ContentLength64 = bytes.Length
         context.Response.OutputStream.Write(bytes, 0, bytes.Length)
         context.Response.OutputStream.Close()
