@@ -287,6 +287,102 @@ Public Class ShippingTests
             Assert.Contains("Unknown postal code", reply.ErrorMessage)
         End Using
     End Sub
+    ' A FedEx request as a store makes one: its account and the meter number subscribed for it,
+    ' ground from New York to Beverly Hills (zone 7: 6.00 a box + 4.20/lb, 10% off)
+    Private Shared Function FedExRequest() As FedEx.ShipRequest
+        Dim r As New FedEx.ShipRequest
+        r.FDXURL = WebAppSettings.FedExServiceURL
+        r.FDXAccount = CInt(WebAppSettings.FedExAccountNumber)
+        r.Company = New FedEx.ShipEntity
+        r.Company.LoadFromAddress(Addr("10001", "US"))
+        r.MeterNumber = r.SendFDXSubscriptionRequest().MeterNumber
+        r.Origin = r.Company
+        r.Destination = New FedEx.ShipEntity
+        r.Destination.LoadFromAddress(Addr("90210", "US"))
+        Return r
+    End Function
+
+    Private Shared Function FedExShip(ByVal r As FedEx.ShipRequest, ByVal ParamArray weights As Decimal()) As FedEx.ShipResponse()
+        For Each w As Decimal In weights
+            Dim p As New FedEx.Package
+            p.Weight = w
+            r.AddPackage(p)
+        Next
+        Return r.SendFDXShipRequest()
+    End Function
+
+    <Fact>
+    Public Sub FedExSubscriptionGivesTheAccountsMeter()
+        Using New WebRequestScope()
+            Settings()
+            Dim r As FedEx.ShipRequest = FedExRequest()
+            Assert.Equal(CInt(WebAppSettings.FedExMeterNumber), r.MeterNumber)
+            r.FDXAccount = 0
+            Assert.Equal("Missing or invalid account number", r.SendFDXSubscriptionRequest().ErrorMessage)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FedExShipsEachPackageWithChargesAndLabel()
+        Using New WebRequestScope()
+            Settings()
+            Dim r As FedEx.ShipRequest = FedExRequest()
+            r.LabelType = FedEx.ShipRequest.LabelTypes.STANDARD
+            Dim sent As FedEx.ShipResponse() = FedExShip(r, 3, 2, 0)
+            Assert.NotEqual(sent(0).TrackingNumber, sent(1).TrackingNumber)
+            Assert.Equal(sent(0).TrackingNumber, sent(1).MasterTrackingNumber)
+            Assert.Equal({18.6D, 16.74D, 14.4D, 12.96D}, {sent(0).ListNetCharge, sent(0).DiscountNetCharge, sent(1).ListNetCharge, sent(1).DiscountNetCharge})
+            Assert.True(sent(1).DeliveryDate > Date.Today)
+            Assert.Equal("PNG", Text.Encoding.ASCII.GetString(sent(1).OutboundLabel, 1, 3))
+            ' a failed package does not stop the others
+            Assert.Equal({"", "Missing weight"}, {sent(1).ErrorMessage, sent(2).ErrorMessage})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FedExTracksAShipmentAndPagesItsPieces()
+        Using New WebRequestScope()
+            Settings()
+            Dim r As FedEx.ShipRequest = FedExRequest()
+            Dim sent As FedEx.ShipResponse() = FedExShip(r, 3, 2)
+            r.SearchType = FedEx.ShipRequest.SearchTypes.TrackingNumber
+            r.SearchValue = sent(0).TrackingNumber
+            Dim t As FedEx.ShipResponse = r.SendFDXTrackRequest()
+            Assert.Equal({"FEDEXGROUND", "90210", "Picked up", "Port"}, {t.Service, t.DestPostalCode, t.ScanList(0).ScanDescription, t.ScanList(0).ScanCity})
+            Assert.Equal({3D, Date.Today}, {t.WeightAmount, t.ShipDate})
+            ' the master number finds both pieces, a page each: the last page is the second
+            r.SearchType = FedEx.ShipRequest.SearchTypes.ExpressMPSMaster
+            Assert.Equal(sent(1).TrackingNumber, r.SendFDXTrackRequest().TrackingNumber)
+            r.SearchValue = "1"
+            Assert.Equal("Unknown tracking number 1", r.SendFDXTrackRequest().ErrorMessage)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FedExClosesTheDayWithItsManifest()
+        Using New WebRequestScope()
+            Settings()
+            Dim r As FedEx.ShipRequest = FedExRequest()
+            Dim number As String = FedExShip(r, 3)(0).TrackingNumber
+            Dim closed As FedEx.ShipResponse = r.SendFDXCloseRequest()
+            Assert.Equal("MANIFEST_" & Date.Today.ToString("yyyy-MM-dd") & ".txt", closed.ClosedFileNames(0))
+            Assert.Contains(number & vbTab & "FEDEXGROUND" & vbTab & "3.0 LBS" & vbTab & "90210", Text.Encoding.UTF8.GetString(CType(closed.ClosedFiles(0), Byte())))
+            Assert.StartsWith("No shipments to close", r.SendFDXCloseRequest().ErrorMessage)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FedExDeletesAShipmentOnce()
+        Using New WebRequestScope()
+            Settings()
+            Dim r As FedEx.ShipRequest = FedExRequest()
+            Dim number As String = FedExShip(r, 3)(0).TrackingNumber
+            Assert.Equal("", r.SendFDXDeleteRequest(number).ErrorMessage)
+            Dim again As FedEx.ShipResponse = r.SendFDXDeleteRequest(number)
+            Assert.Equal({"6010", "Unknown tracking number " & number}, {again.ErrorCode, again.ErrorMessage})
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PackagesTheirItemsSizeAndStatus()
         Using New WebRequestScope()

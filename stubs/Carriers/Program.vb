@@ -1,8 +1,15 @@
-' A plain local stand-in for the FedEx, UPS and USPS rate servers, for tests and the example
-' site. Built for net48 and run with mono:
+' A plain local stand-in for the FedEx, UPS and USPS rate servers, and for FedEx's shipping
+' jobs, for tests and the example site. Built for net48 and run with mono:
 '     mono CarriersStandIn.exe [port]
 ' It listens with System.Net.HttpListener on http://127.0.0.1:8091/ (or the given port):
-'   POST /fedex      an FDXRateRequest; answers an FDXRateReply (ListCharges, DiscountedCharges)
+'   POST /fedex      an FDXRateRequest; answers an FDXRateReply (ListCharges, DiscountedCharges);
+'                    an FDXSubscriptionRequest: the account's meter number (the account number's
+'                    first seven digits); an FDXShipRequest: per package a new tracking number,
+'                    its charges as rated, routing with the delivery date, and a blank placeholder
+'                    label; a TrackShipmentRequest: each shipment it issued with that tracking (or
+'                    master) number, a page each, with the scan it makes for it; an
+'                    FDXCloseRequest: a manifest of the date's shipments, now closed; an
+'                    FDXShipDeleteRequest: removes the shipment
 '   POST /ups/Rate   an AccessRequest document followed by a RatingServiceSelectionRequest
 '                    document; answers a RatingServiceSelectionResponse
 '   GET  /usps       ?API=Rate or ?API=IntlRate with the RateRequest/IntlRateRequest in XML=;
@@ -13,7 +20,10 @@
 ' two addresses of one other country are zone 2, and any two countries zone 9. A request it
 ' cannot rate gets the carrier's error reply: an unknown postal code (a US ZIP not of 5 digits
 ' or starting 000, a Canadian code not shaped A9A 9A9), a missing or zero weight, an unknown
-' service or country, or (UPS) no access license.
+' service or country, or (UPS) no access license. So does a FedEx job it cannot serve: a
+' missing account number, a meter number not subscribed for the account, an unknown tracking
+' number, a closed shipment to delete or a date with nothing to close.
+' What it issues (meter numbers, shipments) is kept in memory until it stops.
 
 Public Module Program
 
@@ -162,28 +172,153 @@ Public Module Program
         "FEDEX3DAYFREIGHT=60/1;INTERNATIONALPRIORITY=50/3;INTERNATIONALECONOMY=40/2.5;INTERNATIONALFIRST=80/4;" &
         "INTERNATIONALPRIORITYFREIGHT=150/2;INTERNATIONALECONOMYFREIGHT=120/1.8"
 
+    ' What the FedEx stand-in has issued, kept until it stops: a meter number per subscribed
+    ' account, and every shipment not deleted (the ship request itself, with what was given it).
+    Private Class Shipment
+        Public Number, Master, Account As String
+        Public Net As Decimal
+        Public Due As Date
+        Public Closed As Boolean
+        Public Request As XmlNode
+    End Class
+    Private ReadOnly Meters As New Dictionary(Of String, String)
+    Private ReadOnly Shipments As New List(Of Shipment)
+    Private LastNumber As Long = 794600000000
+    ' A blank 1x1 PNG: the label's placeholder image (an ELTRON label is a blank EPL page).
+    Private Const BlankPng As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABAQAAAAA3bvkkAAAACklEQVR4nGNoAAAAggCBd81ytgAAAABJRU5ErkJggg=="
+
     Private Function FedEx(ByVal body As String) As String
-        Dim doc As XmlDocument = Load(body)
-        Dim r As XmlNode = doc.DocumentElement
-        Dim header As String = "<ReplyHeader><CustomerTransactionIdentifier>" & Esc(Text(r, "RequestHeader/CustomerTransactionIdentifier")) & "</CustomerTransactionIdentifier></ReplyHeader>"
+        Dim r As XmlNode = Load(body).DocumentElement
+        Dim track As Boolean = r.Name = "TrackShipmentRequest"
+        Dim root As String = If(track, "TrackShipmentResponse", r.Name.Replace("Request", "Reply"))
+        Dim id As String = Esc(Text(r, "RequestHeader/CustomerTransactionIdentifier") & Text(r, "CustomerTransactionIdentifier"))
+        Dim answer As String = If(track, If(id = "", "", "<CustomerTransactionIdentifier>" & id & "</CustomerTransactionIdentifier>"),
+            "<ReplyHeader><CustomerTransactionIdentifier>" & id & "</CustomerTransactionIdentifier></ReplyHeader>")
         Try
-            If r.Name <> "FDXRateRequest" Then Throw New RateError("100", "Not an FDXRateRequest")
-            Dim weight As Decimal = Num(Text(r, "Weight"))
-            Dim z As Integer = Zone(Text(r, "OriginAddress/CountryCode"), Text(r, "OriginAddress/PostalCode"), Text(r, "DestinationAddress/CountryCode"), Text(r, "DestinationAddress/PostalCode"))
-            Dim pieces As Integer = CInt(Math.Max(1D, Num(Text(r, "PackageCount"))))
-            Dim list As Decimal = Charge(FedExRates, Text(r, "Service"), weight, z, pieces)
-            Dim discount As Decimal = Math.Round(list * 0.1D, 2)
-            Dim charges As String = "<BaseCharge>{0}</BaseCharge><TotalDiscount>{1}</TotalDiscount><TotalSurcharge>0.00</TotalSurcharge>" &
-                "<NetCharge>{2}</NetCharge><ShipmentNetCharge>{2}</ShipmentNetCharge><TotalRebate>{3}</TotalRebate>"
-            Return "<?xml version=""1.0"" encoding=""UTF-8""?><FDXRateReply>" & header & "<EstimatedCharges>" &
-                "<DimWeightUsed>false</DimWeightUsed><RateZone>" & z.ToString(Inv) & "</RateZone><CurrencyCode>USD</CurrencyCode>" &
-                "<BilledWeight>" & weight.ToString("0.0", Inv) & "</BilledWeight>" &
-                "<DiscountedCharges>" & String.Format(charges, Money(list), Money(discount), Money(list - discount), Money(discount)) & "</DiscountedCharges>" &
-                "<ListCharges>" & String.Format(charges, Money(list), "0.00", Money(list), "0.00") & "</ListCharges>" &
-                "</EstimatedCharges></FDXRateReply>"
+            Select Case r.Name
+                Case "FDXRateRequest"
+                    Dim z As Integer = Zone(Text(r, "OriginAddress/CountryCode"), Text(r, "OriginAddress/PostalCode"), Text(r, "DestinationAddress/CountryCode"), Text(r, "DestinationAddress/PostalCode"))
+                    answer &= Estimate(Text(r, "Service"), Num(Text(r, "Weight")), z, CInt(Math.Max(1D, Num(Text(r, "PackageCount")))), 0D)
+                Case "FDXSubscriptionRequest"
+                    Dim account As String = FedExAccount(r, False)
+                    CheckPostal(Text(r, "Address/CountryCode"), Text(r, "Address/PostalCode"))
+                    Meters(account) = (account & "000000").Substring(0, 7)
+                    answer &= "<MeterNumber>" & Meters(account) & "</MeterNumber>"
+                Case "FDXShipRequest" : answer &= FedExShip(r)
+                Case "TrackShipmentRequest" : answer &= FedExTrack(r)
+                Case "FDXCloseRequest" : answer &= FedExClose(r)
+                Case "FDXShipDeleteRequest"
+                    Dim account As String = FedExAccount(r, True)
+                    Dim s As Shipment = Shipments.Find(Function(x) x.Account = account AndAlso x.Number = Text(r, "TrackingNumber"))
+                    If s Is Nothing Then Throw New RateError("6010", "Unknown tracking number " & Text(r, "TrackingNumber"))
+                    If s.Closed Then Throw New RateError("6011", "Shipment " & s.Number & " is closed")
+                    Shipments.Remove(s)
+                Case Else
+                    Throw New RateError("100", "Unknown request " & r.Name)
+            End Select
         Catch ex As RateError
-            Return "<?xml version=""1.0"" encoding=""UTF-8""?><FDXRateReply>" & header & "<Error><Code>" & ex.Code & "</Code><Message>" & Esc(ex.Message) & "</Message></Error></FDXRateReply>"
+            answer &= "<Error><Code>" & ex.Code & "</Code><Message>" & Esc(ex.Message) & "</Message></Error>"
         End Try
+        Return "<?xml version=""1.0"" encoding=""UTF-8""?><" & root & ">" & answer & "</" & root & ">"
+    End Function
+
+    ' The EstimatedCharges of a rate or a shipped package: list charges, and 10% off as discounted.
+    Private Function Estimate(ByVal service As String, ByVal weight As Decimal, ByVal z As Integer, ByVal pieces As Integer, ByRef net As Decimal) As String
+        Dim list As Decimal = Charge(FedExRates, service, weight, z, pieces)
+        Dim discount As Decimal = Math.Round(list * 0.1D, 2)
+        net = list - discount
+        Dim charges As String = "<BaseCharge>{0}</BaseCharge><TotalDiscount>{1}</TotalDiscount><TotalSurcharge>0.00</TotalSurcharge>" &
+            "<NetCharge>{2}</NetCharge><ShipmentNetCharge>{2}</ShipmentNetCharge><TotalRebate>{3}</TotalRebate>"
+        Return "<EstimatedCharges><DimWeightUsed>false</DimWeightUsed><RateZone>" & z.ToString(Inv) & "</RateZone><CurrencyCode>USD</CurrencyCode>" &
+            "<BilledWeight>" & weight.ToString("0.0", Inv) & "</BilledWeight>" &
+            "<DiscountedCharges>" & String.Format(charges, Money(list), Money(discount), Money(net), Money(discount)) & "</DiscountedCharges>" &
+            "<ListCharges>" & String.Format(charges, Money(list), "0.00", Money(list), "0.00") & "</ListCharges></EstimatedCharges>"
+    End Function
+
+    ' The account a request names; past a subscription, also the meter number issued to it.
+    Private Function FedExAccount(ByVal r As XmlNode, ByVal metered As Boolean) As String
+        Dim account As String = Text(r, "RequestHeader/AccountNumber")
+        If Not Regex.IsMatch(account, "^[1-9]\d{0,11}$") Then Throw New RateError("1000", "Missing or invalid account number")
+        Dim meter As String = Nothing
+        If metered AndAlso Not (Meters.TryGetValue(account, meter) AndAlso meter = Text(r, "RequestHeader/MeterNumber")) Then
+            Throw New RateError("1001", "Meter number " & Text(r, "RequestHeader/MeterNumber") & " is not subscribed for account " & account)
+        End If
+        Return account
+    End Function
+
+    ' One package: a new tracking number (the first of a multi-piece shipment is its master),
+    ' charges as rated, routing with the delivery date, and the label asked for.
+    Private Function FedExShip(ByVal r As XmlNode) As String
+        Dim s As New Shipment With {.Account = FedExAccount(r, True), .Request = r}
+        Dim day As Date
+        If Not Date.TryParseExact(Text(r, "ShipDate"), "yyyy-MM-dd", Inv, DateTimeStyles.None, day) Then Throw New RateError("2000", "Invalid ship date")
+        Dim service As String = Text(r, "Service")
+        Dim z As Integer = Zone(Text(r, "Origin/Address/CountryCode"), Text(r, "Origin/Address/PostalCode"), Text(r, "Destination/Address/CountryCode"), Text(r, "Destination/Address/PostalCode"))
+        Dim charges As String = Estimate(service, Num(Text(r, "Weight")), z, 1, s.Net)
+        ' Days in transit: overnight 1, n-day n, saver 3, the rest one a zone (at most 5); no weekends.
+        Dim m As Match = Regex.Match(service, "OVERNIGHT|([123])DAY|SAVER")
+        Dim days As Integer = If(m.Value = "OVERNIGHT", 1, If(m.Groups(1).Success, CInt(m.Groups(1).Value), If(m.Success, 3, Math.Min(z, 5))))
+        s.Due = day
+        For i As Integer = 1 To days
+            s.Due = s.Due.AddDays(If(s.Due.DayOfWeek = DayOfWeek.Friday, 3, If(s.Due.DayOfWeek = DayOfWeek.Saturday, 2, 1)))
+        Next
+        LastNumber += 1
+        s.Number = LastNumber.ToString(Inv)
+        s.Master = If(Text(r, "MultiPiece/MasterTrackingNumber") = "" AndAlso r.SelectSingleNode("MultiPiece") IsNot Nothing, s.Number, Text(r, "MultiPiece/MasterTrackingNumber"))
+        Shipments.Add(s)
+        Dim postal As String = Text(r, "Destination/Address/PostalCode").ToUpperInvariant()
+        Dim label As String = ""
+        If r.SelectSingleNode("Label") IsNot Nothing Then
+            label = "<Labels><OutboundLabel>" & If(Text(r, "Label/ImageType") = "ELTRON", Convert.ToBase64String(Encoding.ASCII.GetBytes("N" & vbLf & "P1" & vbLf)), BlankPng) & "</OutboundLabel></Labels>"
+        End If
+        Return "<Tracking><TrackingNumber>" & s.Number & "</TrackingNumber>" & If(s.Master = "", "", "<MasterTrackingNumber>" & Esc(s.Master) & "</MasterTrackingNumber>") & "</Tracking>" &
+            charges & "<Routing><UrsaRoutingCode>" & Esc(Text(r, "Destination/Address/CountryCode") & " " & postal.Substring(0, Math.Min(3, postal.Length))) & "</UrsaRoutingCode>" &
+            "<ServiceCommitment>" & days.ToString(Inv) & "</ServiceCommitment><DeliveryDay>" & s.Due.ToString("ddd", Inv).ToUpperInvariant() & "</DeliveryDay>" &
+            "<DeliveryDate>" & s.Due.ToString("yyyy-MM-dd", Inv) & "</DeliveryDate></Routing>" & label
+    End Function
+
+    ' The account's shipments with the number searched (by tracking or master number), one
+    ' profile a page: a later page is asked for with the PagingToken of the one before.
+    Private Function FedExTrack(ByVal r As XmlNode) As String
+        Dim value As String = Text(r, "SearchValue")
+        Dim type As String = Text(r, "SearchType")
+        If type <> "TrackingNumber" AndAlso type <> "ExpressMPSMaster" Then Throw New RateError("3000", "Search type " & type & " is not served")
+        Dim found As List(Of Shipment) = Shipments.FindAll(Function(x) x.Account = Text(r, "ShipperAccountNumber") AndAlso If(type = "TrackingNumber", x.Number, x.Master) = value)
+        Dim page As Integer = CInt(Num(Text(r, "PagingToken")))
+        If page < 0 OrElse page >= found.Count Then Throw New RateError("3010", "Unknown tracking number " & value)
+        Dim s As Shipment = found(page)
+        Dim q As XmlNode = s.Request
+        ' Its scan: delivered at the destination once due, else picked up at the origin.
+        Dim at As String = If(Date.Today >= s.Due, "Destination", "Origin")
+        Dim scan As String = "<Scan><ScanDescription>" & If(at = "Origin", "Picked up", "Delivered") & "</ScanDescription>" &
+            "<City>" & Esc(Text(q, at & "/Address/City")) & "</City><State>" & Esc(Text(q, at & "/Address/StateOrProvinceCode")) & "</State>" &
+            "<CountryCode>" & Esc(Text(q, at & "/Address/CountryCode")) & "</CountryCode><Date>" & If(at = "Origin", Text(q, "ShipDate"), s.Due.ToString("yyyy-MM-dd", Inv)) & "</Date></Scan>"
+        Return If(page + 1 < found.Count, "<MoreDataFlag>true</MoreDataFlag><PagingToken>" & (page + 1).ToString(Inv) & "</PagingToken>", "<MoreDataFlag>false</MoreDataFlag>") &
+            "<TrackProfile><TrackingNumber>" & s.Number & "</TrackingNumber><Carrier>" & Esc(Text(q, "RequestHeader/CarrierCode")) & "</Carrier>" &
+            "<ShipDate>" & Text(q, "ShipDate") & "</ShipDate><EstimatedDeliveryDate>" & s.Due.ToString("yyyy-MM-dd", Inv) & "</EstimatedDeliveryDate>" &
+            "<DestinationCity>" & Esc(Text(q, "Destination/Address/City")) & "</DestinationCity><DestinationState>" & Esc(Text(q, "Destination/Address/StateOrProvinceCode")) & "</DestinationState>" &
+            "<DestinationPostalCode>" & Esc(Text(q, "Destination/Address/PostalCode")) & "</DestinationPostalCode><DestinationCountryCode>" & Esc(Text(q, "Destination/Address/CountryCode")) & "</DestinationCountryCode>" &
+            "<Service>" & Esc(Text(q, "Service")) & "</Service><Weight><Value>" & Esc(Text(q, "Weight")) & "</Value><Units>" & Esc(Text(q, "WeightUnits")) & "</Units></Weight>" &
+            "<PackageSequenceNumber>" & Math.Max(1D, Num(Text(q, "MultiPiece/PackageSequenceNumber"))).ToString(Inv) & "</PackageSequenceNumber>" &
+            "<TotalPieces>" & Math.Max(1D, Num(Text(q, "MultiPiece/PackageCount"))).ToString(Inv) & "</TotalPieces><ScanCount>1</ScanCount>" & scan & "</TrackProfile>"
+    End Function
+
+    ' Closes the account's open shipments (of its carrier) shipped on the date: a manifest lists
+    ' them, one line each. ReportOnly lists those already closed instead.
+    Private Function FedExClose(ByVal r As XmlNode) As String
+        Dim account As String = FedExAccount(r, True)
+        Dim reportOnly As Boolean = Text(r, "ReportOnly") = "true"
+        Dim manifest As New StringBuilder()
+        For Each s As Shipment In Shipments
+            Dim q As XmlNode = s.Request
+            If s.Account = account AndAlso Text(q, "RequestHeader/CarrierCode") = Text(r, "RequestHeader/CarrierCode") AndAlso Text(q, "ShipDate") = Text(r, "Date") AndAlso s.Closed = reportOnly Then
+                manifest.Append(String.Join(vbTab, s.Number, Text(q, "Service"), Text(q, "Weight") & " " & Text(q, "WeightUnits"),
+                    Text(q, "Destination/Address/PostalCode"), Text(q, "Destination/Address/CountryCode"), Money(s.Net)) & vbLf)
+                s.Closed = True
+            End If
+        Next
+        If manifest.Length = 0 Then Throw New RateError("4000", "No shipments to close on " & Text(r, "Date"))
+        Return "<Manifest><FileName>MANIFEST_" & Esc(Text(r, "Date")) & ".txt</FileName><File>" & Convert.ToBase64String(Encoding.UTF8.GetBytes(manifest.ToString())) & "</File></Manifest>"
     End Function
 
     ' ---------------------------------------------------------------- UPS

@@ -2265,6 +2265,7 @@ Namespace Shipping.FedEx
         ''' </summary>
         Private Function ParseScan(ByVal nScan As XmlNode) As Boolean
             Try
+                objShipResponse.ScanList(iScanCount) = New ScanInfo
                 Dim iChild As Integer = 0
                 Dim nChild As XmlNode
                 While iChild <= nScan.ChildNodes.Count - 1
