@@ -287,6 +287,7 @@ Public Class ShippingTests
             Assert.Contains("Unknown postal code", reply.ErrorMessage)
         End Using
     End Sub
+
     ' A FedEx request as a store makes one: its account and the meter number subscribed for it,
     ' ground from New York to Beverly Hills (zone 7: 6.00 a box + 4.20/lb, 10% off)
     Private Shared Function FedExRequest() As FedEx.ShipRequest
