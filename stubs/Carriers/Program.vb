@@ -304,14 +304,13 @@ Public Module Program
     End Function
 
     ' Closes the account's open shipments (of its carrier) shipped on the date: a manifest lists
-    ' them, one line each. ReportOnly lists those already closed instead.
+    ' them, one line each.
     Private Function FedExClose(ByVal r As XmlNode) As String
         Dim account As String = FedExAccount(r, True)
-        Dim reportOnly As Boolean = Text(r, "ReportOnly") = "true"
         Dim manifest As New StringBuilder()
         For Each s As Shipment In Shipments
             Dim q As XmlNode = s.Request
-            If s.Account = account AndAlso Text(q, "RequestHeader/CarrierCode") = Text(r, "RequestHeader/CarrierCode") AndAlso Text(q, "ShipDate") = Text(r, "Date") AndAlso s.Closed = reportOnly Then
+            If s.Account = account AndAlso Text(q, "RequestHeader/CarrierCode") = Text(r, "RequestHeader/CarrierCode") AndAlso Text(q, "ShipDate") = Text(r, "Date") AndAlso Not s.Closed Then
                 manifest.Append(String.Join(vbTab, s.Number, Text(q, "Service"), Text(q, "Weight") & " " & Text(q, "WeightUnits"),
                     Text(q, "Destination/Address/PostalCode"), Text(q, "Destination/Address/CountryCode"), Money(s.Net)) & vbLf)
                 s.Closed = True
