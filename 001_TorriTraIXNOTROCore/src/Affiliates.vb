@@ -173,14 +173,14 @@ Partial Public NotInheritable Class ContactServices
         Public Shared Function GetCurrentAffiliateID() As Integer
             Dim result As Integer = 0
             ' The session value takes precedence over the cookie, and 0 is returned when
-            ' neither exists. A cookie value that isn't numeric makes CInt throw, and there is
-            ' no catch here.
+            ' neither exists. A cookie value that isn't numeric is treated as no referral and
+            ' gives 0.
             If HttpContext.Current.Session("AffiliateID") IsNot Nothing Then
                 result = CType(HttpContext.Current.Session("AffiliateID"), Integer)
             Else
                 Dim ck As HttpCookie = HttpContext.Current.Request.Cookies(WebAppSettings.UserCookieName & "Referrer")
                 If ck IsNot Nothing Then
-                    result = CInt(ck.Value)
+                    Integer.TryParse(ck.Value, result)
                 End If
                 ck = Nothing
             End If
