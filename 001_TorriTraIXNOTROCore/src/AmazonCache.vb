@@ -20,14 +20,15 @@ Public NotInheritable Class AmazonCache
     ''' the service again.
     ''' </summary>
     Public Shared Function GetAmazonProduct(ByVal asin As String) As AmazonWebServices3.AmazonProduct
-        If (System.Web.HttpContext.Current.Cache("AmazonProduct" & asin) Is Nothing) Then
+        Dim cached As AmazonProduct = CType(System.Web.HttpContext.Current.Cache("AmazonProduct" & asin), AmazonProduct)
+        If (cached Is Nothing) Then
             Dim ap As AmazonProduct = AmazonWebServices3.AmazonWebServices3.FindAmazonProduct(asin, WebAppSettings.AmazonAssociateID)
             If (Not ap Is Nothing) Then
                 System.Web.HttpContext.Current.Cache.Insert("AmazonProduct" & asin, ap, Nothing, DateTime.Now.AddHours(1), System.Web.Caching.Cache.NoSlidingExpiration)
             End If
             Return ap
         Else
-            Return CType(System.Web.HttpContext.Current.Cache("AmazonProduct" & asin), AmazonProduct)
+            Return cached
         End If
     End Function
 
