@@ -103,6 +103,8 @@ Public Class DiscountTests
         Dim inCategory As Product = NewProduct(40D)
         Dim listed As Product = NewProduct(20D)
         Dim other As Product = NewProduct(20D)
+        Dim belowCost As Product = NewProduct(5D)
+        belowCost.SiteCost = 8D
         Dim c As Category = CatalogServices.Categories.CreateNewCategory("Sale test " & Guid.NewGuid.ToString("N"), 0)
         Assert.True(CatalogServices.Products.AddCategoryToProduct(inCategory.ID, CStr(c.ID)))
         Dim byCategory As Sale = DiscountingServices.Sales.CreateNewSale(SaleType.Categories, SaleDiscountType.PercentageOffSitePrice, False, 10D, Date.UtcNow.AddDays(-1), Date.UtcNow.AddDays(1))
@@ -115,10 +117,13 @@ Public Class DiscountTests
                 ProductPricingPipeline.Run(inCategory)
                 ProductPricingPipeline.Run(listed)
                 ProductPricingPipeline.Run(other)
+                ProductPricingPipeline.Run(belowCost)
             End Using
             Assert.Equal(36D, inCategory.SitePrice)
             Assert.Equal(15D, listed.SitePrice)
             Assert.Equal(20D, other.SitePrice)
+            ' A product no sale takes keeps its price, even below cost.
+            Assert.Equal(5D, belowCost.SitePrice)
 
             byProduct.EndDate = Date.Now.AddDays(-1)
             Assert.True(DiscountingServices.Sales.Update(byProduct))

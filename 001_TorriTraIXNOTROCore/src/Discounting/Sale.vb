@@ -352,10 +352,10 @@ Namespace Discounting
 
                 End If
 
-                ' These floors run whenever the sale is active, even if it did not match this
-                ' product. The cost floor runs first, then the zero floor. With AllowSaleBelowCost
-                ' on, 8 - 10 gives -2, which is raised to 0.
-                If Not AllowSaleBelowCost Then
+                ' The cost floor runs only when the sale matched this product; the zero floor runs
+                ' whenever the sale is active. The cost floor runs first, then the zero floor.
+                ' With AllowSaleBelowCost on, 8 - 10 gives -2, which is raised to 0.
+                If appliesIt AndAlso Not AllowSaleBelowCost Then
                     If p.SitePrice < p.SiteCost Then
                         p.SitePrice = p.SiteCost
                     End If
@@ -366,6 +366,7 @@ Namespace Discounting
                 End If
             End If
 
+            Return appliesIt
         End Function
 
 
