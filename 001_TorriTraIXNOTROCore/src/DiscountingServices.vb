@@ -70,12 +70,12 @@ Public NotInheritable Class DiscountingServices
                 ' this is right, been checked
                 ' subtactes the saving from the quantity 1 price, this only occurs if a volume discount exists for this row
                 o.Items(lItem).AdjustedSitePrice = o.Items(lItem).SitePrice - saving
-                o.Items(lItem).LineTotal = o.Items(lItem).Qty * o.Items(lItem).AdjustedSitePrice
 
                 ' make sure item is not negative
                 If o.Items(lItem).AdjustedSitePrice < 0D Then
                     o.Items(lItem).AdjustedSitePrice = 0D
                 End If
+                o.Items(lItem).LineTotal = o.Items(lItem).Qty * o.Items(lItem).AdjustedSitePrice
 
                 ' Each line is saved right after its volume price is set, before any order or
                 ' product discount runs.
