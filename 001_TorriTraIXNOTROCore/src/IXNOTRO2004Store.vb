@@ -41,12 +41,12 @@ Public NotInheritable Class IXNOTRO2004Store
         End If
 
         AssignOrderToUser(u.ID, u.UserName)
+        blnSuccess = True
 
       Else
         EventLog.LogEvent("Create New Account", "Couldn't load username " & username & " after creation.")
       End If
 
-      blnSuccess = True
     End If
 
     Return blnSuccess
@@ -203,7 +203,7 @@ Public NotInheritable Class IXNOTRO2004Store
         If Not HttpContext.Current.Request.Browser.Cookies = False Then
           Dim ck As System.Web.HttpCookie = HttpContext.Current.Request.Cookies.Item(WebAppSettings.CartCookieName)
           If Not ck Is Nothing Then
-            intOrder = Convert.ToInt32(ck.Value)
+            Integer.TryParse(ck.Value, intOrder)
           End If
           ck = Nothing
         End If
@@ -274,7 +274,9 @@ Public NotInheritable Class IXNOTRO2004Store
         authorized = True
       End If
       If Not authorized Then
-        EventLog.LogEvent("Security Checker", "Authorization Failed for " & usr.UserName & " for permissions " & permissions.ToString)
+        Dim failedName As String = String.Empty
+        If Not usr Is Nothing Then failedName = usr.UserName
+        EventLog.LogEvent("Security Checker", "Authorization Failed for " & failedName & " for permissions " & permissions.ToString)
         If returnURL.Length > 0 Then
           HttpContext.Current.Response.Redirect("nopermission.aspx?returnURL=" & HttpContext.Current.Server.UrlEncode(returnURL), True)
         Else
