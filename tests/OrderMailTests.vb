@@ -102,6 +102,10 @@ Public Class OrderMailTests
             Assert.DoesNotContain("1 x ", notice)
             Assert.Contains("1 Main St", notice)
             Assert.Contains(OrderServices.GetExistingOrder(o.ID).Notes, Function(n) n.Note.StartsWith("Drop shipper were sent"))
+            ' An item not yet in a package still goes to the vendor, with no address.
+            Array.Find(o.Items, Function(i) i.ProductID = oi.ProductID).PackageID = 0
+            Assert.True(MailServices.SendDropShipperNotices(o))
+            Assert.Equal(2, MailTo(v.EmailAddress).Length)
         End Using
     End Sub
 

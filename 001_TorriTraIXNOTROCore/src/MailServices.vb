@@ -297,7 +297,7 @@ Public Class MailServices
         subject = subject.Replace("[[loginpage]]", WebAppSettings.SiteStandardRoot & "login.aspx")
         subject = subject.Replace("[[homepage]]", WebAppSettings.SiteStandardRoot)
         subject = subject.Replace("[[timestamp]]", Now())
-        subject = subject.Replace("[[adminlink]]", WebAppSettings.CheckoutRoot & "/BVadmin/orders_details.aspx?id=" & o.ID)
+        subject = subject.Replace("[[adminlink]]", WebAppSettings.CheckoutRoot & "BVAdmin/orders_details.aspx?id=" & o.ID)
         subject = subject.Replace("[[ordernumber]]", o.CompletedOrderID)
         subject = subject.Replace("[[timeoforder]]", o.TimeOfOrder)
         subject = subject.Replace("[[status]]", OrderServices.TranslateOrderCodesToFriendlyName(o.StatusCode, o.PaymentStatus, o.ShippingStatus))
@@ -508,7 +508,11 @@ Public Class MailServices
                             p2 = o.Packages(i)
                         End If
                     Next
-                    thisItemHTML = thisItemHTML.Replace("[[shippingaddress]]", "<br> SHIP TO: <br>" & ContactServices.Addresses.ToHtmlString(p2.DestinationAddress))
+                    If Not p2 Is Nothing Then
+                        thisItemHTML = thisItemHTML.Replace("[[shippingaddress]]", "<br> SHIP TO: <br>" & ContactServices.Addresses.ToHtmlString(p2.DestinationAddress))
+                    Else
+                        thisItemHTML = thisItemHTML.Replace("[[shippingaddress]]", "")
+                    End If
                     thisItemHTML = thisItemHTML.Replace("[[item_status]]", allStatus)
                     allStatus = Nothing
                     p2 = Nothing
@@ -651,7 +655,7 @@ Public Class MailServices
             subject = subject.Replace("[[homepage]]", WebAppSettings.SiteStandardRoot)
             subject = subject.Replace("[[timestamp]]", Now())
 
-            subject = subject.Replace("[[adminlink]]", WebAppSettings.CheckoutRoot & "/BVadmin/orders_details.aspx?id=" & o.ID)
+            subject = subject.Replace("[[adminlink]]", WebAppSettings.CheckoutRoot & "BVAdmin/orders_details.aspx?id=" & o.ID)
             subject = subject.Replace("[[ordernumber]]", o.CompletedOrderID)
             subject = subject.Replace("[[timeoforder]]", o.TimeOfOrder)
             subject = subject.Replace("[[status]]", o.StatusName)
