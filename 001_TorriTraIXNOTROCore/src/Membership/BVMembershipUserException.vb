@@ -44,6 +44,7 @@ Namespace Membership
 
 		Public Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
 			MyBase.New(info, context)
+			_status = CType(info.GetValue("Status", GetType(CreateUserStatus)), CreateUserStatus)
 		End Sub
 
 		''' <summary>
@@ -52,6 +53,11 @@ Namespace Membership
 		Public Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext, ByVal userstatus As CreateUserStatus)
 			MyBase.New(info, context)
 			_status = userstatus
+		End Sub
+
+		Public Overrides Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
+			MyBase.GetObjectData(info, context)
+			info.AddValue("Status", _status, GetType(CreateUserStatus))
 		End Sub
 
 	End Class
