@@ -303,7 +303,7 @@ Partial Public NotInheritable Class OrderServices
             ' give its product, key and quantity.
             If returnInventory Then
                 Dim orderItem As OrderItem = OrderServices.OrderItems.GetByID(orderItemID)
-                If orderItem IsNot Nothing Then
+                If orderItem IsNot Nothing AndAlso orderItem.ID > 0 Then
                     ' An InventoryKey of "0" sends the adjustment to the product-wide count
                     ' instead of a keyed count. A positive Qty adds the stock back.
                     If (orderItem.InventoryKey <> "0") Then
