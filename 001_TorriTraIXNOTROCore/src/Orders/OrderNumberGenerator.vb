@@ -8,23 +8,24 @@ Namespace Orders
         Private Sub New()
         End Sub
 
-        Private Shared _Mutex As System.Threading.Mutex
-
         Public Shared Function GenerateNewOrderNumber() As Integer
             Dim createdNew As Boolean
             ' The named mutex is shared by every process on the machine that uses the same site
             ' root, so numbers are issued one at a time. When createdNew is True, the constructor
             ' has already granted ownership; otherwise WaitOne must run first.
-            _Mutex = New System.Threading.Mutex(True, "OrderNumber" & WebAppSettings.SiteStandardRoot, createdNew)
-            If Not (createdNew) Then
-                _Mutex.WaitOne()
-            End If
+            Dim orderMutex As New System.Threading.Mutex(True, "OrderNumber" & WebAppSettings.SiteStandardRoot, createdNew)
+            Try
+                If Not (createdNew) Then
+                    orderMutex.WaitOne()
+                End If
 
-            Dim num As Integer = CreateUniqueNumber()
+                Dim num As Integer = CreateUniqueNumber()
 
-            _Mutex.ReleaseMutex()
-
-            Return num
+                Return num
+            Finally
+                orderMutex.ReleaseMutex()
+                orderMutex.Close()
+            End Try
         End Function
 
         Private Shared Function CreateUniqueNumber() As Integer
