@@ -47,7 +47,8 @@ Public NotInheritable Class ReportingServices
 				Next
 			End If
 		Catch ex As Exception
-			Trace.Write(ex.Message)
+			EventLog.LogEvent(ex)
+			table = Nothing
 		End Try
 		DS.Dispose()
 		DS = Nothing
