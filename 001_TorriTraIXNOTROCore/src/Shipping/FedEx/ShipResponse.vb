@@ -1960,10 +1960,12 @@ Namespace Shipping.FedEx
 			strServiceTypeDesc = ""
 			strPackagingDesc = ""
 			bDimWeightUsed = False	' All rates
+			bOversize = False		' SmartPost Rates Only
 			strRateScale = ""
 			strRateZone = ""
 			strCurrencyCode = ""
 			dBilledWeight = 0	' All rates
+			strShipmentID = ""	' SmartPost Rates Only
 
 #End Region
 
@@ -2040,11 +2042,20 @@ Namespace Shipping.FedEx
 			dListNetCharge = 0
 			dListShipmentNetCharge = 0		' SmartPost Version Only
 			dListTotalRebate = 0
+			strStatusCode = ""
+			strStatusDesc = ""
+			dTransCharges = 0			' All VERSIONS --> Get Charges
+			dServiceCharges = 0		' Rate Version ONLY  ---> Get Charges
+			dHandlingCharges = 0			' All VERSIONS --> Get Charges
+			dTotalCharges = 0			' All VERSIONS --> Get Charges
+			iDaysToDelivery = 0
+			strDeliveryTime = ""
 			dEffectiveNetDiscount = 0			' All VERSIONS --> Get Charges
 			dMTWNetCharge = 0
 
 			dVariableHandlingCharge = 0					' May be added to Handling Charges if customer has a Variable Handling Charge assigned to their account
 			dListVariableHandlingCharge = 0				' May be added to Total Charge if customer has a Variable Handling Charge assigned to their account
+			dTotalCustomerCharge = 0
 			dListTotalCustomerCharge = 0				' May be added to Total Net Charge if customer has a Variable Handling Charge assigned to their account
 			dMultiweightVariableHandlingCharge = 0		' May be added to Handling Charges if customer has a Variable Handling Charge assigned to their account
 			dMultiweightTotalCustomerCharge = 0			' May be added to Total Charge if customer has a Variable Handling Charge assigned to their account 
@@ -2116,10 +2127,16 @@ Namespace Shipping.FedEx
             alClosedFiles.Clear()
             alClosedHazMatCertificates.Clear()
             alClosedCODReports.Clear()
+			If alRatedTransCharges IsNot Nothing Then alRatedTransCharges.Clear()
+			If alRatedServiceCharges IsNot Nothing Then alRatedServiceCharges.Clear()
+			If alRatedHandlingCharges IsNot Nothing Then alRatedHandlingCharges.Clear()
+			If alRatedTotalCharges IsNot Nothing Then alRatedTotalCharges.Clear()
+			If alRatedBilledWeight IsNot Nothing Then alRatedBilledWeight.Clear()
 
 			' Array.Clear sets each element to the enum's zero value, ExpressMPS. A cleared entry
 			' therefore reads as an Express multiple piece group, not as "no group". The array
 			' keeps its old length.
+			iRelationshipGroupCount = 0
 			If enRelationshipGroupType IsNot Nothing Then Array.Clear(enRelationshipGroupType, 0, enRelationshipGroupType.Length)
 			' Array.Clear sets string elements to Nothing, not to "". Readers of cleared entries
 			' must allow for Nothing.
@@ -2133,6 +2150,7 @@ Namespace Shipping.FedEx
 
 #End Region
 
+			Return True
 		End Function
 
 #End Region
