@@ -514,7 +514,7 @@ Public NotInheritable Class ShippingServices
          Dim added As Boolean = False
          ' An ID below 1 marks a package that is not yet stored, so it is inserted first to get
          ' a key to link to the order.
-         If p.ID < 1 Then CreateNew(p)
+         If p.ID < 1 AndAlso Not CreateNew(p) Then Return False
          Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
          added = DataAdapter.OrderPackageCollection_AddPackage(orderID, p.ID)
          DataAdapter.Dispose()
