@@ -81,9 +81,9 @@ Namespace UIControls
         Private Sub GenerateCategoryTree()
             Dim currentCat As Integer = 0
             ' Request.Params searches query string, form, cookies and server variables, and its
-            ' key lookup ignores case. A non-numeric value makes CType throw InvalidCastException.
+            ' key lookup ignores case. A non-numeric value is treated the same as no CategoryID.
             If Not System.Web.HttpContext.Current.Request.Params("categoryID") Is Nothing Then
-                currentCat = CType(System.Web.HttpContext.Current.Request.Params("CategoryID"), Integer)
+                Integer.TryParse(System.Web.HttpContext.Current.Request.Params("CategoryID"), currentCat)
             End If
             ' A negative id is treated the same as no CategoryID.
             If currentCat < 0 Then currentCat = 0
@@ -98,13 +98,13 @@ Namespace UIControls
 
             ' Hidden rows are removed before any count is taken, so a table holding only hidden
             ' rows takes the empty-table branch.
-            If ds.Tables.Count > 0 Then
+            If Not ds Is Nothing AndAlso ds.Tables.Count > 0 Then
                 StripHidden(ds.Tables(0))
             End If
-            If ds.Tables.Count > 1 Then
+            If Not ds Is Nothing AndAlso ds.Tables.Count > 1 Then
                 StripHidden(ds.Tables(1))
             End If
-            If ds.Tables.Count > 2 Then StripHidden(ds.Tables(2))
+            If Not ds Is Nothing AndAlso ds.Tables.Count > 2 Then StripHidden(ds.Tables(2))
 
 
             If Not ds Is Nothing Then
