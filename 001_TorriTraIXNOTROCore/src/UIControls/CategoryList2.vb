@@ -74,7 +74,7 @@ Namespace UIControls
 			' Request.Params lookups ignore case, so "categoryID" and "CategoryID" name the same
 			' key. A query value takes priority over the session's last category.
 			If Not System.Web.HttpContext.Current.Request.Params("categoryID") Is Nothing Then
-				CategoryID = System.Web.HttpContext.Current.Request.Params("CategoryID")
+				Integer.TryParse(System.Web.HttpContext.Current.Request.Params("CategoryID"), CategoryID)
 			ElseIf Not System.Web.HttpContext.Current Is Nothing Then
 				If Not System.Web.HttpContext.Current.Session("LastCategoryID") Is Nothing Then
 					Try
@@ -174,7 +174,7 @@ Namespace UIControls
 			dt = CatalogServices.Categories.ListChildCategories(categoryID)
 			' Rows are counted before hidden ones are stripped, so if every child is hidden an
 			' empty list is still written.
-			If Not dt Is Nothing And dt.Rows.Count > 0 Then
+			If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
 				StripHidden(dt)
 				sb.Append("<ul>")
 				Dim i As Integer
