@@ -89,7 +89,7 @@ Namespace UIControls
             p = CatalogServices.Products.GetProduct(id)
             If Not p Is Nothing Then
                 Dim navUrl As String
-                navUrl = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot, "ProductInfo.aspx?productid=" & id)
+                navUrl = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot.TrimEnd("/"c) & "/", "ProductInfo.aspx?productid=" & id)
 
                 _lnkName.Text = p.ProductName
                 _lnkName.NavigateUrl = navUrl
@@ -235,20 +235,29 @@ Namespace UIControls
                         Select Case prodProperty.TypeCode
                             Case ProductPropertyType.CurrencyField
                                 ' Formats the stored number as currency in the property's own
-                                ' culture. For example, 12.5 with en-US gives $12.50. Double.Parse
-                                ' throws on an empty or non-numeric stored value.
+                                ' culture. For example, 12.5 with en-US gives $12.50. An empty
+                                ' stored value gives an empty row; Double.Parse throws on a
+                                ' non-numeric stored value.
                                 Dim culture As CultureInfo = CultureInfo.CreateSpecificCulture(prodProperty.CultureCode)
-                                If Not culture Is Nothing Then
-                                    result += GeneratePropertyRow(prodProperty.DisplayName, String.Format(culture, "{0:c}", Double.Parse(CatalogServices.Products.GetPropertyValue(prod.ID, prodProperty.ID))))
+                                Dim currencyValue As String = CatalogServices.Products.GetPropertyValue(prod.ID, prodProperty.ID)
+                                If String.IsNullOrEmpty(currencyValue) Then
+                                    result += GeneratePropertyRow(prodProperty.DisplayName, "")
+                                ElseIf Not culture Is Nothing Then
+                                    result += GeneratePropertyRow(prodProperty.DisplayName, String.Format(culture, "{0:c}", Double.Parse(currencyValue)))
                                 Else
-                                    result += GeneratePropertyRow(prodProperty.DisplayName, String.Format("{0:c}", Double.Parse(CatalogServices.Products.GetPropertyValue(prod.ID, prodProperty.ID))))
+                                    result += GeneratePropertyRow(prodProperty.DisplayName, String.Format("{0:c}", Double.Parse(currencyValue)))
                                 End If
                             Case ProductPropertyType.DateField
                                 Dim dt As New DateTime()
                                 ' Stored dates are read as en-US text and then shown in the
                                 ' current culture's short date format.
-                                dt = DateTime.Parse(CatalogServices.Products.GetPropertyValue(prod.ID, prodProperty.ID), CultureInfo.CreateSpecificCulture("en-US"))
-                                result += GeneratePropertyRow(prodProperty.DisplayName, String.Format("{0:d}", dt))
+                                Dim dateValue As String = CatalogServices.Products.GetPropertyValue(prod.ID, prodProperty.ID)
+                                If String.IsNullOrEmpty(dateValue) Then
+                                    result += GeneratePropertyRow(prodProperty.DisplayName, "")
+                                Else
+                                    dt = DateTime.Parse(dateValue, CultureInfo.CreateSpecificCulture("en-US"))
+                                    result += GeneratePropertyRow(prodProperty.DisplayName, String.Format("{0:d}", dt))
+                                End If
                                 dt = Nothing
                             Case ProductPropertyType.MultipleChoiceField
                                 'get the properties choices
