@@ -256,8 +256,12 @@ Namespace UIControls
                         Dim lists As DataTable = ContactServices.MailingLists.GetPublicLists
                         If lists.Rows.Count > 0 Then
                             ' Only the first row returned is used; with no public lists nothing is
-                            ' stored, yet the success label is still shown.
+                            ' stored and an error is shown instead of the success label.
                             ContactServices.MailingLists.AddMember(CType(lists.Rows(0)("id"), Integer), EmailAddressField.Text.Trim)
+                        Else
+                            Me.lblError.Text = "No mailing list is available."
+                            Me.lblError.Visible = True
+                            Return
                         End If
                         lists = Nothing
                     End If
