@@ -473,10 +473,10 @@ Public NotInheritable Class WebAppSettings
 
     Public Shared ReadOnly Property CurrentStyleSheetSecure() As String
         Get
-            ' Path.Combine is a file-path routine. A root without a trailing separator gets a
-            ' backslash inserted before the stylesheet name. A stylesheet value that starts
-            ' with a slash is treated as rooted and replaces the root entirely.
-            Return System.IO.Path.Combine(SiteSecureRoot, CurrentStyleSheet)
+            ' Path.Combine is a file-path routine. A root without a trailing slash gets one
+            ' added first, so no backslash is inserted before the stylesheet name. A stylesheet
+            ' value that starts with a slash is treated as rooted and replaces the root entirely.
+            Return System.IO.Path.Combine(SiteSecureRoot.TrimEnd("/"c) & "/", CurrentStyleSheet)
         End Get
     End Property
 
@@ -1761,8 +1761,8 @@ Public NotInheritable Class WebAppSettings
         Get
             ' Same rule as ConnectionString: it comes from the configuration file and throws
             ' when the key is missing. The value is returned exactly as configured, with or
-            ' without a trailing slash. That matters to CurrentStyleSheetSecure, while
-            ' RequestSettingsLoadOnRemoteServer adds the slash itself.
+            ' without a trailing slash; CurrentStyleSheetSecure and
+            ' RequestSettingsLoadOnRemoteServer add the slash themselves.
             Dim url As String = System.Configuration.ConfigurationSettings.AppSettings("SecureURL").ToString
             Return url
         End Get
@@ -2205,7 +2205,7 @@ Public NotInheritable Class WebAppSettings
     ''' Callers see only the Boolean result.
     ''' </summary>
     Public Shared Function UpdateSetting(ByVal name As String, ByVal content As String) As Boolean
-        Dim result As Boolean = True
+        Dim result As Boolean = False
         Try
             Dim da As New DataFunctions(WebAppSettings.ConnectionString)
             result = da.WebAppSettings_SaveSetting(name, content)
