@@ -23,8 +23,8 @@ Public NotInheritable Class XmlHelper
 		Dim d As Decimal = Decimal.Zero
 		Dim xenode As System.Xml.XmlNode = xdoc.SelectSingleNode(xpath)
 		If Not xenode Is Nothing Then
-			' Parsed with the current culture's number format; malformed text throws.
-			d = Decimal.Parse(xenode.InnerText)
+			' Parsed with the invariant culture's number format; malformed text throws.
+			d = Decimal.Parse(xenode.InnerText, System.Globalization.CultureInfo.InvariantCulture)
 		End If
 		Return d
 	End Function
