@@ -601,7 +601,7 @@ Partial Public Class DataFunctions
             Try
                 CardNumber = Enc.Encode(creditCardNumber)
             Catch ex As Exception
-                'Do Nothing
+                Throw
             End Try
             Req.AddParameter("@CreditCardNumber", CardNumber)
             Enc = Nothing
@@ -664,7 +664,7 @@ Partial Public Class DataFunctions
         Try
             CardNumber = Enc.Encode(creditCardNumber)
         Catch ex As Exception
-            'Do Nothing
+            Throw
         End Try
         Enc = Nothing
         Req.AddParameter("@CreditCardNumber", CardNumber)
