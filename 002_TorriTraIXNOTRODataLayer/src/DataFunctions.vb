@@ -194,15 +194,15 @@ Partial Public Class DataFunctions : Implements IDisposable
         If _Helper.ErrorList.Count > 0 Then
             Dim x As Integer
             For x = 0 To _Helper.ErrorList.Count - 1
-                If _Helper.ErrorList.Item(x).GetType Is System.Type.GetType("System.Data.SqlClient.SqlException") Then
+                If TypeOf _Helper.ErrorList.Item(x) Is System.Data.SqlClient.SqlException Then
                     Dim err As System.Data.SqlClient.SqlException
                     err = _Helper.ErrorList.Item(x)
                     If Not err Is Nothing Then
                         LogEvent(Now, source, err.Message & " - " & err.LineNumber & " - " & err.Procedure & " - " & err.StackTrace)
                     End If
                 Else
-                    ' Any error that did not match the exact type test above is logged with only
-                    ' its message and stack trace.
+                    ' Any error that is not a SqlException is logged with only its message and
+                    ' stack trace.
                     Dim gerr As Exception
                     gerr = _Helper.ErrorList.Item(x)
                     If Not gerr Is Nothing Then
