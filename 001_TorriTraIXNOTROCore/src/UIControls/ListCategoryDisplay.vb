@@ -88,7 +88,7 @@ Public Class ListCategoryDisplay
         If Not c Is Nothing Then
             ' Default link under the site root. For example, id 42 gives
             ' "Category.aspx?CategoryID=42" appended to SiteStandardRoot.
-            Dim cLink As String = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot, "Category.aspx?CategoryID=" & CStr(id))
+            Dim cLink As String = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot.TrimEnd("/"c) & "/", "Category.aspx?CategoryID=" & CStr(id))
             If c.CustomPageOn Then
                 cLink = c.CustomPageURL
                 If c.CustomPageOpenInNewWindow Then

@@ -76,7 +76,7 @@ ToolboxData("<{0}:ListProductDisplay runat=server></{0}:ListProductDisplay>")> _
     p = CatalogServices.Products.GetProduct(id)
 
     If Not p Is Nothing Then
-      Dim link As String = IO.Path.Combine(WebAppSettings.SiteStandardRoot, "ProductInfo.aspx?productid=" & id)
+      Dim link As String = IO.Path.Combine(WebAppSettings.SiteStandardRoot.TrimEnd("/"c) & "/", "ProductInfo.aspx?productid=" & id)
       _lnkName.Text = p.ProductName
       _lnkName.NavigateUrl = link
       _lnkPrice.NavigateUrl = link

@@ -83,7 +83,7 @@ Namespace UIControls
             cat = CatalogServices.Categories.GetCategory(id)
             If Not cat Is Nothing Then
                 Dim navUrl As String
-                navUrl = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot, "category.aspx?categoryID=" & id)
+                navUrl = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot.TrimEnd("/"c) & "/", "category.aspx?categoryID=" & id)
                 ' A custom page URL replaces the standard category.aspx link for both the name and
                 ' the image.
                 If cat.CustomPageOn Then
@@ -102,7 +102,7 @@ Namespace UIControls
                 ' works in a browser.
                 ImageFile = ImageFile.Replace("\", "/")
 
-                _lnkImage.ImageUrl = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot, ImageFile)
+                _lnkImage.ImageUrl = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot.TrimEnd("/"c) & "/", ImageFile)
                 If UseTinyImages = True Then
                     Dim _ii As TorriTra.IXNOTRO.Core.ImageHelper.ImageInfo = ImageHelper.GetImageInformation(cat.ImageURL)
                     ' If no size can be read for the image, the small image size is assumed, so

@@ -92,7 +92,7 @@ Namespace UIControls
             If Not p Is Nothing Then
                 ViewState("ProductID") = p.ID   'Save the ID
                 ' This one URL is used for the name, price and image links.
-                strMyImageURL = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot, "ProductInfo.aspx?productid=" & p.ID)
+                strMyImageURL = System.IO.Path.Combine(WebAppSettings.SiteStandardRoot.TrimEnd("/"c) & "/", "ProductInfo.aspx?productid=" & p.ID)
 
                 _lnkName.Text = p.ProductName  'Set given name
                 _lnkName.NavigateUrl = strMyImageURL
