@@ -966,7 +966,7 @@ Partial Public NotInheritable Class OrderServices
         Dim splitArray() As String
 
         IPAddress = "0"
-        ' Bug Fix #958 - Support SSO Solutions, no IP can mean no fraud check can happen
+        ' Supports SSO solutions: no IP can mean no fraud check can happen
         If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Request.UserHostAddress IsNot Nothing Then
             IPAddress = HttpContext.Current.Request.UserHostAddress
         End If
