@@ -7,23 +7,23 @@ Public NotInheritable Class ReportingServices
 	''' If the query fails, the error is logged and Nothing is returned.
 	''' </summary>
 	Public Shared Function GetTopCustomers(ByVal startDate As Date, ByVal endDate As Date) As DataTable
-        Dim DS As New TorriTra.IXNOTRO.DataLayer.DataFunctions(TorriTra.IXNOTRO.Core.WebAppSettings.ConnectionString)
+        Dim data As New TorriTra.IXNOTRO.DataLayer.DataFunctions(TorriTra.IXNOTRO.Core.WebAppSettings.ConnectionString)
 		Dim table As DataTable
 		Try
-			table = DS.Reports_TopCustomerReport(startDate, endDate)
+			table = data.Reports_TopCustomerReport(startDate, endDate)
 		Catch ex As Exception
             EventLog.LogEvent(ex)
         End Try
-		DS.Dispose()
-		DS = Nothing
+		data.Dispose()
+		data = Nothing
 		Return table
 	End Function
 	
 	Public Shared Function GetTopProducts(ByVal startDate As Date, ByVal endDate As Date) As DataTable
-        Dim DS As New TorriTra.IXNOTRO.DataLayer.DataFunctions(TorriTra.IXNOTRO.Core.WebAppSettings.ConnectionString)
+        Dim data As New TorriTra.IXNOTRO.DataLayer.DataFunctions(TorriTra.IXNOTRO.Core.WebAppSettings.ConnectionString)
 		Dim table As DataTable
 		Try
-			table = DS.Reports_GetTopProducts(startDate, endDate)
+			table = data.Reports_GetTopProducts(startDate, endDate)
 			If table IsNot Nothing Then
 				' Adds sku and name columns to the data layer's table and fills them for each row
 				' below.
@@ -50,8 +50,8 @@ Public NotInheritable Class ReportingServices
 			EventLog.LogEvent(ex)
 			table = Nothing
 		End Try
-		DS.Dispose()
-		DS = Nothing
+		data.Dispose()
+		data = Nothing
 		Return table
 	End Function
 

@@ -8,30 +8,30 @@ Public NotInheritable Class ShippingServices
    Private Sub New()
    End Sub
    Public Shared Function GetAllShippingMethods() As DataTable
-      Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
-      Dim ds As DataTable = DataAdapter.ShipMethod_GetAll()
+      Dim data As New DataFunctions(WebAppSettings.ConnectionString)
+      Dim ds As DataTable = data.ShipMethod_GetAll()
       ' Never returns Nothing. When the data layer gives no table, an empty table named
       ' "ShipMethods" takes its place.
       If ds Is Nothing Then ds = New DataTable("ShipMethods")
-      DataAdapter.Dispose()
-      DataAdapter = Nothing
+      data.Dispose()
+      data = Nothing
       Return ds
    End Function
    Public Shared Function GetAllShippingMethods(ByVal countryCode As String) As DataTable
-      Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
-      Dim ds As DataTable = DataAdapter.ShipMethod_GetAll(countryCode)
+      Dim data As New DataFunctions(WebAppSettings.ConnectionString)
+      Dim ds As DataTable = data.ShipMethod_GetAll(countryCode)
       If ds Is Nothing Then ds = New DataTable("ShipMethods")
-      DataAdapter.Dispose()
-      DataAdapter = Nothing
+      data.Dispose()
+      data = Nothing
       Return ds
    End Function
    Public Shared Function GetAllShippingMethods(ByVal countryCode As String, ByVal regionID As Integer) As DataTable
-      Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
+      Dim data As New DataFunctions(WebAppSettings.ConnectionString)
       ' The region ID is passed to the data layer as text.
-      Dim ds As DataTable = DataAdapter.ShipMethod_GetAll(countryCode, CStr(regionID))
+      Dim ds As DataTable = data.ShipMethod_GetAll(countryCode, CStr(regionID))
       If ds Is Nothing Then ds = New DataTable("ShipMethods")
-      DataAdapter.Dispose()
-      DataAdapter = Nothing
+      data.Dispose()
+      data = Nothing
       Return ds
    End Function
 
@@ -422,12 +422,12 @@ Public NotInheritable Class ShippingServices
       ''' </summary>
       Public Shared Function GetPackageByID(ByVal packageID As Integer) As Shipping.Package
          Dim p As New Shipping.Package
-         Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
-         Dim ds As DataTable = DataAdapter.Package_Load(packageID)
+         Dim data As New DataFunctions(WebAppSettings.ConnectionString)
+         Dim ds As DataTable = data.Package_Load(packageID)
          ' The adapter can be disposed before the rows are read because a DataTable holds its
          ' rows in memory.
-         DataAdapter.Dispose()
-         DataAdapter = Nothing
+         data.Dispose()
+         data = Nothing
          If ds IsNot Nothing Then
             If ds.Rows.Count > 0 Then
                p.ID = packageID
@@ -470,8 +470,8 @@ Public NotInheritable Class ShippingServices
       ''' </summary>
       Public Shared Function GetItemsForPackage(ByVal packageID As Integer) As ArrayList
          Dim al As New ArrayList
-         Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
-         Dim ds As DataTable = DataAdapter.Package_GetItemIDs(packageID)
+         Dim data As New DataFunctions(WebAppSettings.ConnectionString)
+         Dim ds As DataTable = data.Package_GetItemIDs(packageID)
          If ds IsNot Nothing Then
             Dim i As Integer = 0
             Do While i <= ds.Rows.Count - 1
@@ -484,8 +484,8 @@ Public NotInheritable Class ShippingServices
                i += 1
             Loop
          End If
-         DataAdapter.Dispose()
-         DataAdapter = Nothing
+         data.Dispose()
+         data = Nothing
          Return al
       End Function
       ''' <summary>
@@ -495,10 +495,10 @@ Public NotInheritable Class ShippingServices
       ''' </summary>
       Public Shared Function CreateNew(ByRef p As Shipping.Package) As Boolean
          Dim added As Boolean = False
-         Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
+         Dim data As New DataFunctions(WebAppSettings.ConnectionString)
          Dim newID As Integer = 0
          Try
-            newID = DataAdapter.Package_Save(p.SourceAddress.ToXml(), p.DestinationAddress.ToXml(), p.DeclaredValue, p.Length, p.Width, p.Height, p.Weight, CType(p.ShippingType, Integer), p.ShippingServiceCode, p.ShippingMethodName, p.ShippingCost, p.TrackingNumber, p.ShipDate, p.EstimatedDeliveryDate, p.ForSingleItem)
+            newID = data.Package_Save(p.SourceAddress.ToXml(), p.DestinationAddress.ToXml(), p.DeclaredValue, p.Length, p.Width, p.Height, p.Weight, CType(p.ShippingType, Integer), p.ShippingServiceCode, p.ShippingMethodName, p.ShippingCost, p.TrackingNumber, p.ShipDate, p.EstimatedDeliveryDate, p.ForSingleItem)
             If newID > 0 Then
                p.ID = newID
                added = True
@@ -506,8 +506,8 @@ Public NotInheritable Class ShippingServices
          Catch ex As Exception
             EventLog.LogEvent(ex)
          End Try
-         DataAdapter.Dispose()
-         DataAdapter = Nothing
+         data.Dispose()
+         data = Nothing
          Return added
       End Function
       Public Shared Function AddPackageToOrder(ByVal orderID As Integer, ByRef p As Shipping.Package) As Boolean
@@ -515,34 +515,34 @@ Public NotInheritable Class ShippingServices
          ' An ID below 1 marks a package that is not yet stored, so it is inserted first to get
          ' a key to link to the order.
          If p.ID < 1 AndAlso Not CreateNew(p) Then Return False
-         Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
-         added = DataAdapter.OrderPackageCollection_AddPackage(orderID, p.ID)
-         DataAdapter.Dispose()
-         DataAdapter = Nothing
+         Dim data As New DataFunctions(WebAppSettings.ConnectionString)
+         added = data.OrderPackageCollection_AddPackage(orderID, p.ID)
+         data.Dispose()
+         data = Nothing
          Return added
       End Function
       Public Shared Function RemovePackageFromOrder(ByVal orderID As Integer, ByRef p As Shipping.Package) As Boolean
          Dim removed As Boolean = False
-         Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
-         removed = DataAdapter.OrderPackageCollection_RemovePackage(orderID, p.ID)
-         DataAdapter.Dispose()
-         DataAdapter = Nothing
+         Dim data As New DataFunctions(WebAppSettings.ConnectionString)
+         removed = data.OrderPackageCollection_RemovePackage(orderID, p.ID)
+         data.Dispose()
+         data = Nothing
          Return removed
       End Function
       Public Shared Function Update(ByRef p As Shipping.Package) As Boolean
          Dim updated As Boolean = False
-         Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
-         updated = DataAdapter.Package_Update(p.ID, p.SourceAddress.ToXml(), p.DestinationAddress.ToXml(), p.DeclaredValue, p.Length, p.Width, p.Height, p.Weight, CType(p.ShippingType, Integer), p.ShippingServiceCode, p.ShippingMethodName, p.ShippingCost, p.TrackingNumber, p.ShipDate, p.EstimatedDeliveryDate, p.ForSingleItem)
-         DataAdapter.Dispose()
-         DataAdapter = Nothing
+         Dim data As New DataFunctions(WebAppSettings.ConnectionString)
+         updated = data.Package_Update(p.ID, p.SourceAddress.ToXml(), p.DestinationAddress.ToXml(), p.DeclaredValue, p.Length, p.Width, p.Height, p.Weight, CType(p.ShippingType, Integer), p.ShippingServiceCode, p.ShippingMethodName, p.ShippingCost, p.TrackingNumber, p.ShipDate, p.EstimatedDeliveryDate, p.ForSingleItem)
+         data.Dispose()
+         data = Nothing
          Return updated
       End Function
       Public Shared Function Delete(ByVal packageID As Integer) As Boolean
          Dim deleted As Boolean = False
-         Dim DataAdapter As New DataFunctions(WebAppSettings.ConnectionString)
-         deleted = DataAdapter.Package_Delete(packageID)
-         DataAdapter.Dispose()
-         DataAdapter = Nothing
+         Dim data As New DataFunctions(WebAppSettings.ConnectionString)
+         deleted = data.Package_Delete(packageID)
+         data.Dispose()
+         data = Nothing
          Return deleted
       End Function
       ''' <summary>
