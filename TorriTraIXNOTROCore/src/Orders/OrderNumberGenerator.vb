@@ -19,9 +19,7 @@ Namespace Orders
                     orderMutex.WaitOne()
                 End If
 
-                Dim num As Integer = CreateUniqueNumber()
-
-                Return num
+                Return CreateUniqueNumber()
             Finally
                 orderMutex.ReleaseMutex()
                 orderMutex.Close()
