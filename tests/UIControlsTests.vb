@@ -88,6 +88,10 @@ Public Class UIControlsTests
             Assert.DoesNotContain("Hidden" & tag, html)
             Assert.DoesNotContain("OtherCategory""><a href=""http://127.0.0.1:8080/", html)
         End Using
+        ' An empty CategoryID lists the top level, as no CategoryID does
+        Using Scope("CategoryID=")
+            Assert.Contains("Root" & tag, Render(New CategoryList))
+        End Using
 
         ' CategoryList2 from the session's last category: the root's branch holds the current one, its
         ' children after its own link
