@@ -453,7 +453,7 @@ Public Class OrderItem
         copy.DisplayName = Me.DisplayName
         copy.DropShipAddressID = Me.DropShipAddressID
         copy.DropShipMode = Me.DropShipMode
-        copy.ExtraInformation = CopyExtraInformation(Me.ExtraInformation)
+        copy.ExtraInformation = CType(Me.ExtraInformation.Copy(), OrderItemExtraInformation)
         copy.GiftWrap = Me.GiftWrap
         copy.GiftWrapAllowed = Me.GiftWrapAllowed
         copy.GiftWrapMessage = Me.GiftWrapMessage
@@ -488,17 +488,6 @@ Public Class OrderItem
         copy.Width = Me.Width
 
         Return copy
-    End Function
-
-    Private Shared Function CopyExtraInformation(ByVal source As OrderItemExtraInformation) As OrderItemExtraInformation
-        If source Is Nothing Then Return Nothing
-        Dim serializer As New XmlSerializer(GetType(OrderItemExtraInformation))
-        Using writer As New System.IO.StringWriter
-            serializer.Serialize(writer, source)
-            Using reader As New System.IO.StringReader(writer.ToString())
-                Return CType(serializer.Deserialize(reader), OrderItemExtraInformation)
-            End Using
-        End Using
     End Function
 
 #End Region
