@@ -73,6 +73,20 @@ Public Class CatalogItemsTests
         Assert.Equal(2, CatalogServices.ProductChoices.GetChoicesForProductAsDataTable(p.ID).Rows.Count)
         Dim ds As DataSet = CatalogServices.ProductChoices.GetChoicesForProductAsDataSet(p.ID)
         Assert.Equal(2, ds.Tables(1).Rows.Count)
+        ' a new product carrying a new choice (with its item) and an existing one gets both
+        Dim fit As New ProductChoice
+        fit.PropertyName = Unique("Fit ")
+        fit.TypeCode = ProductChoiceType.TextField
+        fit.Items = New ProductChoiceItem() {New ProductChoiceItem With {.DisplayText = "Slim"}}
+        Dim carrying As New Product
+        carrying.ID = Unique("P")
+        carrying.ProductName = Unique("Item ")
+        carrying.Choices = New ProductChoice() {fit, sharedChoice}
+        Assert.NotNull(CatalogServices.Products.CreateNewProduct(carrying))
+        Assert.Equal(New Integer() {fit.ID, sharedChoice.ID}, ChoiceIDs(carrying.ID))
+        Assert.Equal(New String() {"Slim"}, ItemTexts(fit.ID))
+        Assert.True(CatalogServices.Products.Delete(carrying.ID))
+        Assert.True(CatalogServices.ProductChoices.Delete(fit.ID))
 
         Assert.False(CatalogServices.ProductChoices.MoveUp(p.ID, own.ID))
         Assert.False(CatalogServices.ProductChoices.MoveDown(p.ID, sharedChoice.ID))

@@ -853,7 +853,7 @@ Public NotInheritable Class CatalogServices
                         With pc
                             ' Only choices with an ID below 1 are inserted here. Each item's
                             ' ChoiceID is pointed at the new choice's ID before the item is
-                            ' saved. Choices that already have an ID are left as they are.
+                            ' saved. Choices that already have an ID are linked as they are.
                             If (.ID < 1) Then
                                 If CatalogServices.ProductChoices.CreateNew(p.Choices(i)) Then
                                     'Create the items
@@ -866,6 +866,7 @@ Public NotInheritable Class CatalogServices
 
                                 End If
                             End If
+                            If .ID > 0 Then CatalogServices.Products.AddProductChoiceByID(p.ID, .ID)
 
                         End With
                         pc = Nothing
