@@ -221,6 +221,11 @@ Public Class ShippingTests
                 Assert.Equal(26.5D, q.Cost)
                 Assert.Equal(ShippingMethodType2.USPostalServicePriority, q.ShippingType)
                 Assert.Null(Quote(ShipOrder(Addr("00001", "US")), priority))
+                ' one package the server cannot rate leaves the method unoffered, not priced for the other
+                Dim o As Order = ShipOrder(Addr("90210", "US"))
+                o.Packages(1).DestinationAddress = Addr("00001", "US")
+                Assert.True(ShippingServices.Packages.Update(o.Packages(1)))
+                Assert.Null(Quote(OrderServices.GetExistingOrder(o.ID), priority))
                 ' EMS 25.00 + 2.50/lb, zone 9: 92.50 + 70.00, 10% more, plus 1.00
                 q = Quote(ShipOrder(Addr("SW1A 1AA", "GB")), ems)
                 Assert.Equal("Global Express Mail (EMS)", q.DisplayName)
@@ -285,6 +290,11 @@ Public Class ShippingTests
             reply = r.SendFDXRateRequest()
             Assert.Equal("ERROR", reply.StatusCode)
             Assert.Contains("Unknown postal code", reply.ErrorMessage)
+            ' home delivery still counts the packages: 2 x 6.00 + 12.60
+            r.Destination.LoadFromAddress(Addr("90210", "US"))
+            r.HomeDeliveryType = FedEx.ShipRequest.HomeDeliveryTypes.EVENING
+            r.AddPackage(New FedEx.Package)
+            Assert.Equal(24.6D, r.SendFDXRateRequest().ListNetCharge)
         End Using
     End Sub
 
@@ -337,6 +347,10 @@ Public Class ShippingTests
             Assert.Equal("PNG", Text.Encoding.ASCII.GetString(sent(1).OutboundLabel, 1, 3))
             ' a failed package does not stop the others
             Assert.Equal({"", "Missing weight"}, {sent(1).ErrorMessage, sent(2).ErrorMessage})
+            ' the next shipment from the same request has a master number of its own
+            r.ClearPackages()
+            sent = FedExShip(r, 3, 2)
+            Assert.Equal({sent(0).TrackingNumber, sent(0).TrackingNumber}, {sent(0).MasterTrackingNumber, sent(1).MasterTrackingNumber})
         End Using
     End Sub
 
@@ -351,6 +365,7 @@ Public Class ShippingTests
             Dim t As FedEx.ShipResponse = r.SendFDXTrackRequest()
             Assert.Equal({"FEDEXGROUND", "90210", "Picked up", "Port"}, {t.Service, t.DestPostalCode, t.ScanList(0).ScanDescription, t.ScanList(0).ScanCity})
             Assert.Equal({3D, Date.Today}, {t.WeightAmount, t.ShipDate})
+            Assert.Equal(Date.Today, t.ScanList(0).ScanDate.Date)
             ' the master number finds both pieces, a page each: the last page is the second
             r.SearchType = FedEx.ShipRequest.SearchTypes.ExpressMPSMaster
             Assert.Equal(sent(1).TrackingNumber, r.SendFDXTrackRequest().TrackingNumber)

@@ -288,11 +288,12 @@ Public Module Program
         If page < 0 OrElse page >= found.Count Then Throw New RateError("3010", "Unknown tracking number " & value)
         Dim s As Shipment = found(page)
         Dim q As XmlNode = s.Request
-        ' Its scan: delivered at the destination once due, else picked up at the origin.
+        ' Its scan: delivered at the destination once due, else picked up at the origin, at the ship time.
         Dim at As String = If(Date.Today >= s.Due, "Destination", "Origin")
         Dim scan As String = "<Scan><ScanDescription>" & If(at = "Origin", "Picked up", "Delivered") & "</ScanDescription>" &
             "<City>" & Esc(Text(q, at & "/Address/City")) & "</City><State>" & Esc(Text(q, at & "/Address/StateOrProvinceCode")) & "</State>" &
-            "<CountryCode>" & Esc(Text(q, at & "/Address/CountryCode")) & "</CountryCode><Date>" & If(at = "Origin", Text(q, "ShipDate"), s.Due.ToString("yyyy-MM-dd", Inv)) & "</Date></Scan>"
+            "<CountryCode>" & Esc(Text(q, at & "/Address/CountryCode")) & "</CountryCode><Date>" & If(at = "Origin", Text(q, "ShipDate"), s.Due.ToString("yyyy-MM-dd", Inv)) & "</Date>" &
+            "<Time>" & Text(q, "ShipTime") & "</Time></Scan>"
         Return If(page + 1 < found.Count, "<MoreDataFlag>true</MoreDataFlag><PagingToken>" & (page + 1).ToString(Inv) & "</PagingToken>", "<MoreDataFlag>false</MoreDataFlag>") &
             "<TrackProfile><TrackingNumber>" & s.Number & "</TrackingNumber><Carrier>" & Esc(Text(q, "RequestHeader/CarrierCode")) & "</Carrier>" &
             "<ShipDate>" & Text(q, "ShipDate") & "</ShipDate><EstimatedDeliveryDate>" & s.Due.ToString("yyyy-MM-dd", Inv) & "</EstimatedDeliveryDate>" &

@@ -997,7 +997,7 @@ Namespace Shipping.FedEx
         Dim bNAFTA As Boolean = False
         Dim strIntDestination As String = ""
         Dim dIntCustomsValue As Decimal = 0
-        Dim strIntComments As String = 0
+        Dim strIntComments As String = ""
         Dim dFreightCharge As Decimal = 0
         Dim dInsuranceCharge As Decimal = 0
         Dim dMiscCharge As Decimal = 0
@@ -2201,7 +2201,7 @@ Namespace Shipping.FedEx
                         Case "EstimatedDeliveryDate"
                             objShipResponse.EstDeliveryDate = CDate(nChild.InnerText)
                         Case "EstimatedDeliveryTime"
-                            objShipResponse.EstDeliveryDate = CDate(nChild.InnerText)
+                            objShipResponse.EstDeliveryDate = objShipResponse.EstDeliveryDate.Date.Add(CDate(nChild.InnerText).TimeOfDay)
                         Case "DestinationCountryCode"
                             objShipResponse.DestCountry = nChild.InnerText
                         Case "DestinationCity"
@@ -2213,7 +2213,7 @@ Namespace Shipping.FedEx
                         Case "DeliveredDate"
                             objShipResponse.DeliveryDate = CDate(nChild.InnerText)
                         Case "DeliveredTime"
-                            objShipResponse.DeliveryDate = CDate(nChild.InnerText)
+                            objShipResponse.DeliveryDate = objShipResponse.DeliveryDate.Date.Add(CDate(nChild.InnerText).TimeOfDay)
                         Case "SignedForBy"
                             objShipResponse.SignedForBy = nChild.InnerText
                         Case "DeliveredLocationCode"
@@ -2233,7 +2233,7 @@ Namespace Shipping.FedEx
                         Case "ReattemptDate"
                             objShipResponse.ReattemptDate = CDate(nChild.InnerText)
                         Case "ReattemptTime"
-                            objShipResponse.ReattemptDate = CDate(nChild.InnerText)
+                            objShipResponse.ReattemptDate = objShipResponse.ReattemptDate.Date.Add(CDate(nChild.InnerText).TimeOfDay)
                         Case "PackageSequenceNumber"
                             objShipResponse.PackageSequence = nChild.InnerText
                         Case "TotalPieces"
@@ -2286,7 +2286,7 @@ Namespace Shipping.FedEx
                         Case "Date"
                             objShipResponse.ScanList(iScanCount).ScanDate = CDate(nChild.InnerText)
                         Case "Time"
-                            objShipResponse.ScanList(iScanCount).ScanDate = CDate(nChild.InnerText)
+                            objShipResponse.ScanList(iScanCount).ScanDate = objShipResponse.ScanList(iScanCount).ScanDate.Date.Add(CDate(nChild.InnerText).TimeOfDay)
                         Case "HoldAtLocationAddress"
                             objShipResponse.ScanList(iScanCount).ScanHoldAtLocation = nChild.InnerText
                     End Select
@@ -2482,13 +2482,13 @@ Namespace Shipping.FedEx
             Try
                 objXMLDoc = New XmlDocument
                 objXMLDoc.LoadXml(strReplyXML)
+                ' The paging state is cleared before each reply is read. A reply without
+                ' MoreDataFlag, or an error reply, therefore ends the loop, and a reply without
+                ' PagingToken sends no token on the next build.
+                strPagingToken = ""
+                bMoreDataFlag = False
                 If objXMLDoc.DocumentElement.Name = "TrackShipmentResponse" Then
                     iCount = 0
-                    ' The paging state is cleared before each reply is read. A reply without
-                    ' MoreDataFlag therefore ends the loop, and a reply without PagingToken sends
-                    ' no token on the next build.
-                    strPagingToken = ""
-                    bMoreDataFlag = False
                     objNodeList = objXMLDoc.GetElementsByTagName("TrackShipmentResponse")
                     nMain = objNodeList.Item(0)
                     While iCount <= nMain.ChildNodes.Count - 1
@@ -2726,8 +2726,8 @@ Namespace Shipping.FedEx
             '*** Address
             objXMLWriter.WriteStartElement("Address")
             objXMLWriter.WriteElementString("Line1", objCompany.Line1)
-            If objCompany.Email <> "" Then
-                objXMLWriter.WriteElementString("Line2", objCompany.Email)
+            If objCompany.Line2 <> "" Then
+                objXMLWriter.WriteElementString("Line2", objCompany.Line2)
             End If
             objXMLWriter.WriteElementString("City", objCompany.City)
             objXMLWriter.WriteElementString("StateOrProvinceCode", objCompany.State)
@@ -2851,7 +2851,7 @@ Namespace Shipping.FedEx
                 objXMLWriter.WriteElementString("CollectionAmount", dCODAmount.ToString("0.00"))
                 objXMLWriter.WriteElementString("CollectionType", enCODType.ToString)
                 objXMLWriter.WriteStartElement("CODReturn")
-                objXMLWriter.WriteRaw(objDestination.BuildXML)
+                objXMLWriter.WriteRaw(objCODReturn.BuildXML)
                 If enCarrierCode = CarrierCodes.FDXE Then '*** express
                     objXMLWriter.WriteElementString("TrackingNumber", strCODTrackingNumber)
                 Else '*** ground
@@ -3105,9 +3105,8 @@ Namespace Shipping.FedEx
                 objXMLWriter.WriteElementString("ShipmentWeight", dTotalWeight.ToString("0.0"))
                 ' strMasterTrackingNumber has no initializer and starts as Nothing. VB string
                 ' comparison treats Nothing as equal to "", so the first package omits the element
-                ' and later packages send the value taken from the first reply. The field is never
-                ' cleared here, so a later shipment from the same instance still carries the old
-                ' master number unless MasterTrackingNumber is reset.
+                ' and later packages send the value taken from the first reply. ClearPackages
+                ' clears it for a later shipment from the same instance.
                 If strMasterTrackingNumber <> "" Then
                     objXMLWriter.WriteElementString("MasterTrackingNumber", strMasterTrackingNumber)
                 End If
@@ -3186,7 +3185,7 @@ Namespace Shipping.FedEx
                 ' carries member 0, FOB_OR_FCA.
                 objXMLWriter.WriteElementString("TermsOfSale", enTermsOfSaleType.ToString)
                 If bPartiesToTransaction Then
-                    objXMLWriter.WriteElementString("PartiesToTransaction", bPartiesToTransaction.ToString)
+                    objXMLWriter.WriteElementString("PartiesToTransaction", "true")
                 End If
                 If strIntDocument.Length > 0 Then
                     objXMLWriter.WriteElementString("Document", strIntDocument)
@@ -3396,6 +3395,7 @@ Namespace Shipping.FedEx
                 If bHomeDeliverySignatureRequired Then
                     objXMLWriter.WriteElementString("SignatureRequired", "true")
                 End If
+                objXMLWriter.WriteEndElement() '*** HomeDelivery
             End If
             '*** End Home Delivery
             '***Package Count
@@ -3491,7 +3491,7 @@ Namespace Shipping.FedEx
             '*** Request Header
             objXMLWriter.WriteRaw(BuildRequestHeader())
             objXMLWriter.WriteElementString("Date", dtCloseDateTime.ToString("yyyy-MM-dd"))
-            objXMLWriter.WriteElementString("Time", dtCloseDateTime.ToString("hh:mm:ss"))
+            objXMLWriter.WriteElementString("Time", dtCloseDateTime.ToString("HH:mm:ss"))
             If bReportOnly Then
                 objXMLWriter.WriteElementString("ReportOnly", "true")
                 objXMLWriter.WriteElementString("ReportIndicator", enReportIndicator.ToString)
@@ -3674,9 +3674,12 @@ Namespace Shipping.FedEx
             objPackageList.Add(pPackage)
         End Function
         Public Function ClearPackages() As Boolean
-            ' Only the list is cleared. TotalWeight, MasterTrackingNumber and MasterFormID keep
-            ' their values for the next shipment.
+            ' The next shipment starts afresh: its total weight is summed again, and it gets a
+            ' master tracking number and form ID of its own.
             objPackageList.Clear()
+            dTotalWeight = 0
+            strMasterTrackingNumber = ""
+            strMasterFormID = ""
         End Function
         ''' <summary>
         ''' Maps a reference code to its two-character value. EmployersIDNumber and any value not

@@ -269,8 +269,8 @@ Namespace Shipping.USPostal
 
 		''' <summary>
 		''' Builds one RateRequest covering every package and returns the summed postage. It returns
-		''' -1 when a destination is outside the US, when the response cannot be read, or when no
-		''' Postage element comes back. Request failures are not caught here; they reach the calling
+		''' -1 when a destination is outside the US, when the response cannot be read, when a
+		''' package gets an error, or when no Postage element comes back. Request failures are not caught here; they reach the calling
 		''' helper's Try.
 		''' </summary>
 		Private Shared Function USPS_Domestic(ByVal sService As String, ByRef o As Order) As Decimal
@@ -423,8 +423,8 @@ Namespace Shipping.USPostal
 						For ii = 0 To n.ChildNodes.Count - 1
 							Dim node As XmlNode = n.ChildNodes.Item(ii)
 							Select Case node.Name
-								' A per-package error does not stop the loop, so the total can
-								' cover only the packages that were rated.
+								' A per-package error does not stop the loop, but it makes the
+								' result -1 below, so no total covers only some packages.
 								Case "Error"
 									' An error occured
 									For jj = 0 To node.ChildNodes.Count - 1
@@ -472,8 +472,8 @@ Namespace Shipping.USPostal
 			HttpContext.Current.Trace.Write("Total Rate = " & Result)
 			HttpContext.Current.Trace.Write("Postage = " & originalAmount)
 			HttpContext.Current.Trace.Write("Errors = " & errMsg)
-			' With no Postage element at all, the result is -1 whatever else happened.
-			If originalAmount.Length <= 0 Then Result = -1
+			' With no Postage element at all, or with any error, the result is -1.
+			If originalAmount.Length <= 0 OrElse errMsg.Length > 0 Then Result = -1
 			Return Result
 		End Function
 		''' <summary>
@@ -504,7 +504,7 @@ Namespace Shipping.USPostal
 		''' Builds one IntlRateRequest and returns one entry per service offered for the first
 		''' Package element, with Cost summed over all Package elements. It returns a one-element
 		''' array holding Nothing when any package ships to the US, or when parsing fails before the
-		''' array is rebuilt.
+		''' array is rebuilt, and no entry when a package gets an error.
 		''' </summary>
 		Private Shared Function USPS_Global(ByRef o As Order, ByVal maxWeight As Integer) As AvailableShippingMethod()
 			Dim Result(0) As AvailableShippingMethod
@@ -690,6 +690,8 @@ Namespace Shipping.USPostal
 						Next
 					Next
 				End If
+				' A package the service could not rate leaves no total to offer.
+				If errMsg.Length > 0 Then methods.Clear()
 				' Return array
 				ReDim Result(methods.Count - 1)
 				' With no services, Result was just resized to a zero-length array.
