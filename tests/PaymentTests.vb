@@ -251,6 +251,16 @@ Public Class PaymentTests
             Next
             PostOrderPaidPipeline.Run(o)
             Assert.Equal(2, PaymentServices.GiftCertificates.SelectByOrderID(o.ID).Rows.Count)
+            ' with no mail server to take the mail, the run fails and says so on the order, and a
+            ' second run issues no more
+            HttpContext.Current.Application("MailServer") = "127.0.0.9"
+            o = NewOrder(Nothing, "GIFTCERTIFICATE")
+            o.PaymentStatus = OrderPaymentStatus.Charged
+            Assert.False(PostOrderPaidPipeline.Run(o).Result)
+            Assert.Contains(OrderServices.GetExistingOrder(o.ID).Notes, Function(n) n.Note.StartsWith("Gift Certificate Generation Failed"))
+            PostOrderPaidPipeline.Run(o)
+            Assert.Equal(2, PaymentServices.GiftCertificates.SelectByOrderID(o.ID).Rows.Count)
+            HttpContext.Current.Application("MailServer") = "127.0.0.1"
         End Using
     End Sub
 

@@ -87,7 +87,7 @@ Public NotInheritable Class PaymentServices
         ''' Only charged orders get certificates. Each unit on a GIFTCERTIFICATE line becomes
         ''' its own certificate worth the line's SitePrice. For example, Qty 3 at 25.00 gives
         ''' three certificates of 25.00, each mailed to the order's UserName. The result is
-        ''' always True.
+        ''' False when a certificate's mail is not sent.
         ''' </summary>
         Shared Function GenerateGiftCertificatesForOrder(ByRef o As Orders.Order) As Boolean
             Dim result As Boolean = True
@@ -102,12 +102,14 @@ Public NotInheritable Class PaymentServices
                         For x As Integer = 1 To oi.Qty
                             Dim gc As Payment.GiftCertificate = PaymentServices.GiftCertificates.CreateNew(oi.SitePrice, o.ID)
                             If gc IsNot Nothing Then
+                                ' The renamed product ID keeps a repeat run from matching
+                                ' this line again. It is set once a unit's certificate is stored.
+                                oi.ProductID = "GIFTCERTIFICATEISSUED"
 
                                 ' Send Email
                                 Try
-                                    ' A mail failure is swallowed here. The stored certificate
-                                    ' remains, and the line is left unmarked unless an earlier
-                                    ' unit's mail already marked it.
+                                    ' A mail failure makes the result False. The stored
+                                    ' certificate remains.
                                     Dim m As New System.Web.Mail.MailMessage
                                     m.From = WebAppSettings.AdminOrderReceiptFrom
                                     m.To = o.UserName
@@ -116,13 +118,9 @@ Public NotInheritable Class PaymentServices
                                     m.Body &= "Amount: " & String.Format("{0:c}", gc.Amount) & System.Environment.NewLine
                                     m.Body &= System.Environment.NewLine & System.Environment.NewLine
                                     m.Body &= "Redeem at: " & WebAppSettings.SiteStandardRoot
-                                    MailServices.SendMail(m)
-                                    ' The renamed product ID keeps a repeat run from matching
-                                    ' this line again. It is set once any unit's mail is sent
-                                    ' without throwing.
-                                    oi.ProductID = "GIFTCERTIFICATEISSUED"
+                                    If Not MailServices.SendMail(m) Then result = False
                                 Catch ex As Exception
-
+                                    result = False
                                 End Try
                             End If
                             gc = Nothing
