@@ -80,4 +80,20 @@ Public Class SettingsTests
         Assert.True(New DataFunctions(WebAppSettings.ConnectionString).WebAppSettings_GetAllSettings().Rows.Count > 0)
     End Sub
 
+    <Fact>
+    Public Sub AClosedReaderGivesBackItsConnection()
+        ' one pooled connection: the second reader gets it only if closing the first let it go
+        Dim helper As New SQLDataHelper
+        helper.ConnectionString = WebAppSettings.ConnectionString & ";Max Pool Size=1;Connect Timeout=3"
+        For i As Integer = 1 To 2
+            Dim req As New DataRequest
+            req.Command = "ixnotro_WebAppSetting_s"
+            req.CommandType = CommandType.StoredProcedure
+            req.AddParameter("@SettingName", "AdminOrderReceiptFrom")
+            Dim reader As IDataReader = helper.ExecuteReader(req)
+            Assert.True(reader.Read())
+            reader.Close()
+        Next
+    End Sub
+
 End Class

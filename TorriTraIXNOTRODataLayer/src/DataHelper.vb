@@ -137,8 +137,7 @@ Public Class SQLDataHelper
 
 	''' <summary>
 	''' On success the connection stays open under the returned reader, and closing the reader
-	''' does not close it because no CommandBehavior is passed. On failure the connection is
-	''' closed and Nothing is returned.
+	''' closes it. On failure the connection is closed and Nothing is returned.
 	''' </summary>
 	Public Function ExecuteReader(ByVal request As DataRequest) As System.Data.IDataReader Implements IDataHelper.ExecuteReader
 		_ErrorList.Clear()
@@ -164,7 +163,7 @@ Public Class SQLDataHelper
 					End If
 				Next
 			End If
-			reader = cmd.ExecuteReader
+			reader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 		Catch ex As SqlClient.SqlException
 			_ErrorList.Add(ex)
 			request.Exception = ex
@@ -455,13 +454,13 @@ Public Class OleDBDataHelper
 					parm = cmd.Parameters.Add(p.ParamName, p.ParamValue)
 				Next
 			End If
-			reader = cmd.ExecuteReader
+			reader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 		Catch ex As OleDb.OleDbException
 			request.Exception = ex
 		Catch ex As Exception
 			request.Exception = ex
 		Finally
-
+			If reader Is Nothing Then conn.Close()
 		End Try
 		Return reader
 	End Function
@@ -504,6 +503,8 @@ Public Class OleDBDataHelper
 			If request.Transactional AndAlso transaction IsNot Nothing AndAlso transaction.Connection IsNot Nothing Then
 				transaction.Commit()
 			End If
+			cmd.Dispose()
+			conn.Dispose()
 		End Try
 		Return rows
 	End Function
